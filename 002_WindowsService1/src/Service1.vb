@@ -143,7 +143,7 @@ Public Class Service1
                         StringWriteLine(Logfile, "case  param " & MaskSecrets(lines(i)) & " " & Now.ToLocalTime.ToString(), True)
                         Dim mfilepath As String = CmdLocation & "\AI_SERV.EXE"
                         ' The whole raw schedule line, credential fields included, becomes the
-                        ' program's argument string.
+                        ' program's argument string, quoted so that its backslashes reach the program as they are.
                         Dim mfileparam As String = lines(i)
                         Dim utype As String = parts(6)
                         Dim mRepeat As Integer = parts(8)
@@ -154,7 +154,7 @@ Public Class Service1
 
                             Dim mstart As New ProcessStartInfo()
                             mstart.FileName = mfilepath
-                            mstart.Arguments = mfileparam
+                            mstart.Arguments = """" & mfileparam & """"
                             mstart.WindowStyle = ProcessWindowStyle.Hidden
                             StringWriteLine(Logfile, "process ai_serv starts " & Now.ToLocalTime.ToString(), True)
                             Dim proc As Process = Process.Start(mstart)
@@ -209,7 +209,7 @@ Public Class Service1
 
                                     Dim WSclient As New System.Net.WebClient
                                     Dim Msg As String = ""
-                                    Dim webResType As String = "https://files.example/api/FileUpload/DDPFileUpload"
+                                    Dim webResType As String = If(System.Configuration.ConfigurationManager.AppSettings("UploadUrl"), "https://files.example/api/FileUpload/DDPFileUpload")
                                     ' This ORs TLS 1.2 into a process-wide setting, which affects
                                     ' every later connection made by the service.
                                     System.Net.ServicePointManager.SecurityProtocol = System.Net.ServicePointManager.SecurityProtocol Or System.Net.SecurityProtocolType.Tls12

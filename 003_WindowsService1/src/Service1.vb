@@ -233,14 +233,14 @@ Public Class Service1
                                     Dim mfname = mSentToPath & "\CloudBackup.exe"
                                     ' Passed as one pipe-joined argument: archive path, a fixed
                                     ' folder label, client ID, password, log file and a temp file
-                                    ' path.
+                                    ' path, quoted so that its backslashes reach the program as they are.
                                     Dim mparam = backupfilenameRar & "|DorlavanBackupFolder|" & ClientID & "|" & Password & "|" & Logfile & "|C:\cntr_dir\ServiceTemp.txt"
                                     StringWriteLine(Logfile, "tfname=" & mfname, True)
                                     ' Same string as mparam, with the password replaced by
                                     ' asterisks for the log.
                                     StringWriteLine(Logfile, "mparam=" & backupfilenameRar & "|DorlavanBackupFolder|" & ClientID & "|****|" & Logfile & "|C:\cntr_dir\ServiceTemp.txt", True)
 
-                                    Dim proc As Process = Process.Start(New ProcessStartInfo With {.FileName = mfname, .Arguments = mparam,
+                                    Dim proc As Process = Process.Start(New ProcessStartInfo With {.FileName = mfname, .Arguments = """" & mparam & """",
             .WindowStyle = ProcessWindowStyle.Hidden})
                                     proc.WaitForExit()
                                     proc.Close()
@@ -322,7 +322,7 @@ Public Class Service1
     Public Function CheckInternetConnection(Optional mPortNo As Int16 = 80) As String
         Dim mConnected As String
         Try
-            Dim tcpclnt As New Net.Sockets.TcpClient("www.google.com", mPortNo)
+            Dim tcpclnt As New Net.Sockets.TcpClient(If(System.Configuration.ConfigurationManager.AppSettings("ProbeHost"), "www.google.com"), mPortNo)
             tcpclnt.Close()
 
             mConnected = "Y"

@@ -1,0 +1,49 @@
+' Helpers shared by the test projects: child processes (with message boxes dismissed as a user
+' pressing Enter would), the stand-in server, and calls to members the programs keep private.
+Imports System.Reflection
+
+Public Module Helpers
+    Public ReadOnly Property BinDir As String = AppDomain.CurrentDomain.BaseDirectory
+
+    Public Function NewWorkDir() As String
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "t" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    ''' <summary>Runs a managed exe under mono; presses Enter on each message box until it exits.</summary>
+    Public Function RunExe(exe As String, args As String, workDir As String, Optional timeoutMs As Integer = 60000) As String
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(BinDir, exe) & """ " & args) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = workDir}
+        Using p As Process = Process.Start(info)
+            Dim output = p.StandardOutput.ReadToEndAsync()
+            Dim waited As Integer = 0
+            While Not p.WaitForExit(500)
+                Process.Start(New ProcessStartInfo("xdotool", "key Return") With {.UseShellExecute = False}).WaitForExit()
+                waited += 500
+                If waited > timeoutMs Then p.Kill() : Throw New TimeoutException(exe & " did not finish")
+            End While
+            Return output.Result
+        End Using
+    End Function
+
+    Public Function StartStubServer(port As Integer, user As String, password As String, store As String) As Process
+        Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(BinDir, "StubServer.exe") & """ " & port & " " & user & " " & password & " """ & store & """") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        p.StandardOutput.ReadLine() ' the "listening" line
+        Return p
+    End Function
+
+    ''' <summary>Links the stand-ins installed in /cntr_dir under the names Mono looks up in the working folder.</summary>
+    Public Sub LinkStubs(workDir As String)
+        For Each name As String In {"rar.exe", "AI_SERV.EXE", "CloudBackup.exe"}
+            Process.Start(New ProcessStartInfo("ln", "-sf /cntr_dir/" & name & " ""c:\cntr_dir\" & name & """") With {.UseShellExecute = False, .WorkingDirectory = workDir}).WaitForExit()
+        Next
+    End Sub
+
+    Public Function CallPrivate(target As Object, name As String, ParamArray args As Object()) As Object
+        Dim t As Type = If(TypeOf target Is Type, DirectCast(target, Type), target.GetType())
+        Dim m As MethodInfo = t.GetMethod(name, BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
+        Return m.Invoke(If(TypeOf target Is Type, Nothing, target), args)
+    End Function
+End Module
