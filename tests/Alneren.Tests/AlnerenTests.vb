@@ -53,8 +53,7 @@ Public Class AlnerenTests
         Dim file1 As String = Path.Combine(NewWorkDir(), "response.txt")
         File.WriteAllText(file1, "earlier" & Environment.NewLine)
         Dim response As New HttpResponseMessage(Net.HttpStatusCode.BadRequest) With {.Content = New StringContent(body)}
-        Dim moduleType As Type = GetType(Alneren.Tests.AlnerenTests).Assembly.GetReferencedAssemblies() _
-            .Select(Function(n) Reflection.Assembly.Load(n)).First(Function(a) a.GetName().Name = "Alneren").GetType("Alneren.module1")
+        Dim moduleType As Type = Type.GetType("Alneren.module1, Alneren")
         DirectCast(CallPrivate(moduleType, "HandleApiResponse", response, apitype, file1), Task).Wait()
         Assert.Equal("earlier|" & expected, File.ReadAllText(file1).Replace(Environment.NewLine, "|"))
     End Sub
