@@ -265,7 +265,7 @@ Partial Public Class JSONClass
             For iFile As Integer = 0 To Json.Count - 1
                 ' Each path is the folder, the section name and the month, for example B2B_03.csv
                 ' for month "03".
-                Dim CsvFileName As String = CSVFolder.Trim & "\" & Trim(Json(iFile)) & "_" & fpmon & ".csv"
+                Dim CsvFileName As String = CSVFolder.Trim & Path.DirectorySeparatorChar & Trim(Json(iFile)) & "_" & fpmon & ".csv"
                 CsvFileNames.Add(CsvFileName)
 
             Next
@@ -479,7 +479,7 @@ Partial Public Class JSONClass
             GrandJson = "{" & AddDoubleQuotesTostr("gstin") & ":" & AddDoubleQuotesTostr(gstin) & "," & AddDoubleQuotesTostr("fp") & ":" & AddDoubleQuotesTostr(fp) & "," & AddDoubleQuotesTostr("version") & ":" & AddDoubleQuotesTostr("GST2.4.2") & "," & AddDoubleQuotesTostr("hash") & ":" & AddDoubleQuotesTostr("hash") & "," & GrandJson & "}"
             ' The output name carries the tax period, so a second run for the same period replaces
             ' the earlier file.
-            Dim OutputGstr1Json As String = OutPutFolder & "\Gstr1_" & fp & ".json"
+            Dim OutputGstr1Json As String = OutPutFolder & Path.DirectorySeparatorChar & "Gstr1_" & fp & ".json"
 
             Dim fInfo = OutputGstr1Json
             Dim fStream As FileStream = File.Create(fInfo)
