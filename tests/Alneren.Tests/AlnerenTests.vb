@@ -13,33 +13,23 @@ Public Class AlnerenTests
     <Fact>
     Public Sub UploadsThreeFilesAndRecordsTheRefusedGrnItem()
         Dim dir As String = SampleDir(18191)
-        Using server As Process = StartStubServer(18191, "apiuser", "apipass", Path.Combine(dir, "store"))
-            Try
-                Dim output As String = RunExe("Alneren.exe", "settings.txt", dir)
-                Assert.Contains("stock: 2 entries accepted", output)
-                Assert.Contains("invoice: 1 entries accepted", output)
-                Dim response As String = File.ReadAllText(Path.Combine(dir, "response.txt"))
-                Assert.Contains("GRN Number: GRN-1001", response)
-                Assert.Contains("Item Description: Leather belt" & Environment.NewLine & "Error Messages:" & Environment.NewLine & "- quantity must be a number greater than zero", response)
-                Assert.DoesNotContain("Cotton shirt", response)
-            Finally
-                server.Kill()
-            End Try
-        End Using
+        Dim output As String = Nothing
+        WithStubServer(18191, "apiuser", "apipass", Path.Combine(dir, "store"), Sub() output = RunExe("Alneren.exe", "settings.txt", dir))
+        Assert.Contains("stock: 2 entries accepted", output)
+        Assert.Contains("invoice: 1 entries accepted", output)
+        Dim response As String = File.ReadAllText(Path.Combine(dir, "response.txt"))
+        Assert.Contains("GRN Number: GRN-1001", response)
+        Assert.Contains("Item Description: Leather belt" & Environment.NewLine & "Error Messages:" & Environment.NewLine & "- quantity must be a number greater than zero", response)
+        Assert.DoesNotContain("Cotton shirt", response)
     End Sub
 
     <Fact>
     Public Sub WrongPasswordStopsAtTheTokenStep()
         Dim dir As String = SampleDir(18192)
-        Using server As Process = StartStubServer(18192, "apiuser", "otherpass", Path.Combine(dir, "store"))
-            Try
-                Dim output As String = RunExe("Alneren.exe", "settings.txt", dir)
-                Assert.DoesNotContain("Request completed", output)
-                Assert.False(File.Exists(Path.Combine(dir, "response.txt")))
-            Finally
-                server.Kill()
-            End Try
-        End Using
+        Dim output As String = Nothing
+        WithStubServer(18192, "apiuser", "otherpass", Path.Combine(dir, "store"), Sub() output = RunExe("Alneren.exe", "settings.txt", dir))
+        Assert.DoesNotContain("Request completed", output)
+        Assert.False(File.Exists(Path.Combine(dir, "response.txt")))
     End Sub
 
     <Theory>

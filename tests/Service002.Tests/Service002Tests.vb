@@ -4,19 +4,9 @@ Public Class Service002Tests
 
     <Fact>
     Public Sub DueLineIsPackedUploadedAndAdvancedOnATick()
-        Dim dir As String = NewWorkDir()
-        LinkStubs(dir)
-        Directory.SetCurrentDirectory(dir)
+        Dim dir As String = EnterServiceWorkDir()
         File.WriteAllLines("c:\cntr_dir\calrovel.txt", {DueLine, NotDueLine})
-        Using server As Process = StartStubServer(18291, "u", "p", dir)
-            Try
-                Dim service As New WindowsService1.Service1()
-                CallPrivate(service, "OnStart", New Object() {New String() {}})
-                CallPrivate(service, "myTimer_Elapsed", Nothing, Nothing)
-            Finally
-                server.Kill()
-            End Try
-        End Using
+        WithStubServer(18291, "u", "p", dir, Sub() StartAndTick(New WindowsService1.Service1()))
         Dim stored As String = Directory.GetFiles(dir, "user01_*.rar").Single()
         Using archive As New IO.Compression.ZipArchive(File.OpenRead(stored))
             Assert.Equal({"S013011.txt", "C013011.txt"}, archive.Entries.Select(Function(e) e.Name).ToArray())

@@ -4,22 +4,12 @@ Public Class Service003Tests
 
     <Fact>
     Public Sub DueLineIsArchivedSentToTheCloudAndRescheduledOnATick()
-        Dim dir As String = NewWorkDir()
-        LinkStubs(dir)
-        Directory.SetCurrentDirectory(dir)
+        Dim dir As String = EnterServiceWorkDir()
         File.WriteAllLines("c:\cntr_dir\hybservice.txt", {DueLine, NotDueLine})
         File.WriteAllText("c:\cntr_dir\data\customers.dbf", "customer rows")
         File.WriteAllText("c:\cntr_dir\data\orders.dbf", "order rows")
         Dim before As DateTime = Now
-        Using probe As Process = StartStubServer(80, "u", "p", dir) ' answers CheckInternetConnection
-            Try
-                Dim service As New WindowsService1.Service1()
-                CallPrivate(service, "OnStart", New Object() {New String() {}})
-                CallPrivate(service, "myTimer_Elapsed", Nothing, Nothing)
-            Finally
-                probe.Kill()
-            End Try
-        End Using
+        WithStubServer(80, "u", "p", dir, Sub() StartAndTick(New WindowsService1.Service1())) ' the server answers CheckInternetConnection
         Dim archive As String = Directory.GetFiles(dir).Single(Function(f) Path.GetFileName(f).StartsWith("c:\cntr_dir\backup\db_"))
         Using zip As New IO.Compression.ZipArchive(File.OpenRead(archive))
             Assert.Equal({"customers.dbf", "orders.dbf"}, zip.Entries.Select(Function(e) e.Name).ToArray())

@@ -27,12 +27,33 @@ Public Module Helpers
         End Using
     End Function
 
-    Public Function StartStubServer(port As Integer, user As String, password As String, store As String) As Process
-        Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(BinDir, "StubServer.exe") & """ " & port & " " & user & " " & password & " """ & store & """") With {
+    ''' <summary>Runs action while the stand-in server listens on port, and stops the server after it.</summary>
+    Public Sub WithStubServer(port As Integer, user As String, password As String, store As String, action As Action)
+        Using server As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(BinDir, "StubServer.exe") & """ " & port & " " & user & " " & password & " """ & store & """") With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
-        p.StandardOutput.ReadLine() ' the "listening" line
-        Return p
+            server.StandardOutput.ReadLine() ' the "listening" line
+            Try
+                action()
+            Finally
+                server.Kill()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>Makes a working folder with the stand-ins linked in the current directory, where a
+    ''' service's c:\cntr_dir\ files then lie.</summary>
+    Public Function EnterServiceWorkDir() As String
+        Dim dir As String = NewWorkDir()
+        LinkStubs(dir)
+        Directory.SetCurrentDirectory(dir)
+        Return dir
     End Function
+
+    ''' <summary>Starts a service in-process as its host would (OnStart), then runs one timer tick.</summary>
+    Public Sub StartAndTick(service As Object)
+        CallPrivate(service, "OnStart", New Object() {New String() {}})
+        CallPrivate(service, "myTimer_Elapsed", Nothing, Nothing)
+    End Sub
 
     ''' <summary>Links the stand-ins installed in /cntr_dir under the names Mono looks up in the working folder.</summary>
     Public Sub LinkStubs(workDir As String)
