@@ -1,6 +1,5 @@
 ' Helpers shared by the test projects: child processes (with message boxes dismissed as a user
 ' pressing Enter would), the stand-in server, and calls to members the programs keep private.
-Imports System.Reflection
 
 Public Module Helpers
     Public ReadOnly Property BinDir As String = AppDomain.CurrentDomain.BaseDirectory

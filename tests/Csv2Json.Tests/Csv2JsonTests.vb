@@ -1,0 +1,93 @@
+Public Class Csv2JsonTests
+    Private Shared ReadOnly Sample As String = Path.Combine(BinDir, "..", "..", "..", "..", "..", "001_Csv2Json", "sample")
+
+    ''' <summary>A working folder holding the control table and the sample section CSVs.</summary>
+    Private Shared Function SampleDir() As String
+        Dim dir As String = NewWorkDir()
+        File.Copy(Path.Combine(BinDir, "Csv2Json.csv"), Path.Combine(dir, "Csv2Json.csv"))
+        For Each f As String In Directory.GetFiles(Sample)
+            File.Copy(f, Path.Combine(dir, Path.GetFileName(f)))
+        Next
+        Return dir
+    End Function
+
+    ''' <summary>A JSONClass whose control table is loaded from Csv2Json.csv as GSTR1_To_Json loads it.</summary>
+    Private Shared Function Converter() As Csv2Json.JSONClass
+        Dim json As New Csv2Json.JSONClass
+        Dim control As DataTable = json.ConvertToDt(Path.Combine(BinDir, "Csv2Json.csv"), ",")
+        For Each col As DataColumn In control.Columns
+            col.ColumnName = control.Rows(0).Item(col.Ordinal).ToString
+        Next
+        GetType(Csv2Json.JSONClass).GetField("DtJSONControl", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(json, control)
+        Return json
+    End Function
+
+    Private Shared Function Table(ParamArray rows As String()()) As DataTable
+        Dim dt As New DataTable
+        For i As Integer = 0 To rows(0).Length - 1
+            dt.Columns.Add("col" & i)
+        Next
+        For Each r As String() In rows
+            dt.Rows.Add(r)
+        Next
+        Return dt
+    End Function
+
+    <Fact>
+    Public Sub Gstr1JobWritesTheSectionsOfTheSampleCsvs()
+        Dim dir As String = SampleDir()
+        RunExe("Csv2Json.exe", "0 ""202612|" & dir & "|27AAAPA1234A1Z5""", dir)
+        Dim json As String = File.ReadAllText(Path.Combine(dir, "Gstr1_122026.json"))
+        Assert.StartsWith("{""gstin"":""27AAAPA1234A1Z5"",""fp"":""122026""", json)
+        Assert.Contains("""b2b"":[{""ctin"":""27BBBPB2345B1Z6"",""inv"":[{""inum"":""INV-001"",""idt"":""05-12-2026"",""val"":1770,""pos"":""27""", json)
+        Assert.Contains("{""num"":1201,""itm_det"":{""rt"":12,""txval"":500,""iamt"":0,""camt"":30,""samt"":30,""csamt"":0}}]},{""inum"":""INV-002""", json)
+        Assert.Contains("{""ctin"":""29CCCPC3456C1Z7"",""inv"":[{""inum"":""INV-003""", json)
+        Assert.Contains("""b2cs"":[{""sply_ty"":""INTRA"",""typ"":""OE"",""pos"":""27"",""rt"":18,""txval"":2000,""iamt"":0,""camt"":180,""samt"":180", json)
+        Assert.Contains("""nil"":{""inv"":[{""nil_amt"":300,""expt_amt"":150,""ngsup_amt"":0,""sply_ty"":""INTRAB2C""}]}", json)
+        Assert.Contains("{""num"":2,""hsn_sc"":""8471"",""desc"":""Laptops"",""uqc"":""NOS"",""qty"":1,""val"":1770,""txval"":1500,""iamt"":75", json)
+        Assert.Contains("""from"":""INV-001"",""to"":""INV-003"",""totnum"":3", json)
+    End Sub
+
+    <Fact>
+    Public Sub BlankInvoiceNumberStopsTheRunWithoutJson()
+        Dim dir As String = SampleDir()
+        Dim b2b As String = Path.Combine(dir, "B2B_12.csv")
+        File.WriteAllText(b2b, File.ReadAllText(b2b).Replace("INV-002", ""))
+        RunExe("Csv2Json.exe", "0 ""202612|" & dir & "|27AAAPA1234A1Z5""", dir)
+        Assert.False(File.Exists(Path.Combine(dir, "Gstr1_122026.json")))
+    End Sub
+
+    <Fact>
+    Public Sub TaxIsSplitIntoCentralAndStateWithinTheStateAndIntegratedAcrossStates()
+        Dim b2cs As String = Converter().B2csJSONGenerator(Table(
+            {"OE", "27-Maharashtra", "", "18", "1000", "0", Nothing},
+            {"OE", "29-Karnataka", "", "18", "1000", "0", Nothing},
+            {"OE", "27-Maharashtra", "65", "18", "1000", "0", Nothing}), "27AAAPA1234A1Z5")
+        Assert.Contains("{""sply_ty"":""INTRA"",""typ"":""OE"",""pos"":""27"",""rt"":18,""txval"":1000,""iamt"":0,""camt"":90,""samt"":90", b2cs)
+        Assert.Contains("{""sply_ty"":""INTER"",""typ"":""OE"",""pos"":""29"",""rt"":18,""txval"":1000,""iamt"":180,""camt"":0,""samt"":0", b2cs)
+        Assert.Contains("""diff_percent"":0.65,""rt"":18,""txval"":1000,""iamt"":0,""camt"":58.5,""samt"":58.5", b2cs)
+    End Sub
+
+    <Fact>
+    Public Sub InvoicesAreGroupedUnderTheirRecipientGstin()
+        Dim b2b As String = Converter().B2BJSONGenerator(Table(
+            {"27BBBPB2345B1Z6", "A", "INV-1", "2026-12-01", "100", "27-Maharashtra", "N", "", "Regular", "", "18", "100", "0"},
+            {"29CCCPC3456C1Z7", "B", "INV-2", "2026-12-02", "100", "29-Karnataka", "N", "", "Regular", "", "18", "100", "0"},
+            {"27BBBPB2345B1Z6", "A", "INV-3", "2026-12-03", "100", "27-Maharashtra", "N", "", "Regular", "", "18", "100", "0"}), "27AAAPA1234A1Z5")
+        Dim first As Integer = b2b.IndexOf("""ctin"":""27BBBPB2345B1Z6""")
+        Dim second As Integer = b2b.IndexOf("""ctin"":""29CCCPC3456C1Z7""")
+        Assert.True(first >= 0 AndAlso second > first)
+        Assert.Equal(first, b2b.LastIndexOf("""ctin"":""27BBBPB2345B1Z6"""))
+        Assert.InRange(b2b.IndexOf("""inum"":""INV-3"""), first, second)
+        Assert.True(b2b.IndexOf("""inum"":""INV-2""") > second)
+    End Sub
+
+    <Fact>
+    Public Sub SummaryBlockTakesFourRowsAndAPlainHeaderOne()
+        Dim json As New Csv2Json.JSONClass
+        Dim summary As DataTable = json.RemoveSummaryHeadings(Table({"Summary For B2B(4)", ""}, {"No. of Recipients", ""}, {"2", ""}, {"GSTIN/UIN of Recipient", ""}, {"27BBBPB2345B1Z6", ""}))
+        Assert.Equal("27BBBPB2345B1Z6", summary.Rows.Cast(Of DataRow).Single().Item(0))
+        Dim plain As DataTable = json.RemoveSummaryHeadings(Table({"Type", ""}, {"OE", ""}))
+        Assert.Equal("OE", plain.Rows.Cast(Of DataRow).Single().Item(0))
+    End Sub
+End Class
