@@ -204,7 +204,7 @@ Partial Public Class JSONClass
         Try
 
             Dim GrandJson As String = ""
-            DtEWayBillJson = ConvertToDt("CSV2Json.csv", ",")
+            DtEWayBillJson = ConvertToDt("Csv2Json.csv", ",")
             For icol As Integer = 0 To DtEWayBillJson.Columns.Count - 1
                 ' Cells that are DBNull because the header line was shorter keep their positional
                 ' colN names. Row 0 itself stays in the table as a data row.
