@@ -53,7 +53,8 @@ Public Class Csv2JsonTests
         Dim dir As String = SampleDir()
         Dim b2b As String = Path.Combine(dir, "B2B_12.csv")
         File.WriteAllText(b2b, File.ReadAllText(b2b).Replace("INV-002", ""))
-        RunExe("Csv2Json.exe", "0 ""202612|" & dir & "|27AAAPA1234A1Z5""", dir)
+        Dim output As String = RunExe("Csv2Json.exe", "0 ""202612|" & dir & "|27AAAPA1234A1Z5""", dir)
+        Assert.Contains("In Csv B2B file, InvoiceNumber cannot be empty in Row No. 3 Please check file again.", output)
         Assert.False(File.Exists(Path.Combine(dir, "Gstr1_122026.json")))
     End Sub
 
@@ -89,5 +90,57 @@ Public Class Csv2JsonTests
         Assert.Equal("27BBBPB2345B1Z6", summary.Rows.Cast(Of DataRow).Single().Item(0))
         Dim plain As DataTable = json.RemoveSummaryHeadings(Table({"Type", ""}, {"OE", ""}))
         Assert.Equal("OE", plain.Rows.Cast(Of DataRow).Single().Item(0))
+    End Sub
+
+    ''' <summary>Runs the e-way conversion of the sample bills for a user; returns the JSON, or Nothing, and the messages in output.</summary>
+    Private Shared Function EWay(gstin As String, role As String, ByRef output As String) As String
+        Dim dir As String = SampleDir()
+        output = RunExe("Csv2Json.exe", "1 ""x|" & Path.Combine(dir, "eway.csv") & "|" & gstin & "|" & role & "|Apex Traders|12 Market Road|Pune|Maharashtra|411001""", dir)
+        Dim json As String = Path.Combine(dir, "eway.JSON")
+        Return If(File.Exists(json), File.ReadAllText(json), Nothing)
+    End Function
+
+    <Fact>
+    Public Sub EWayJobWritesEachBillWithItsItemsAndTotals()
+        Dim output As String = Nothing
+        Dim json As String = EWay("27AAAPA1234A1Z5", "taxpayer", output)
+        Assert.StartsWith("{""version"":""1.0.0219"",""billLists"":[{""userGstin"":""27AAAPA1234A1Z5"",""supplyType"":""O"",""subSupplyType"":1,""docType"":""INV"",""docNo"":""EW-001"",""docDate"":""05/12/2026"",""fromGstin"":""27AAAPA1234A1Z5""", json)
+        Assert.Contains("""toGstin"":""29CCCPC3456C1Z7"",""toTrdName"":""Bangalore Stores"",""toAddr1"":""4 MG Road"",""toAddr2"":"""",""toPlace"":""Bengaluru"",""toPincode"":560001,""toStateCode"":29,""actToStateCode"":29", json)
+        Assert.Contains("""totalValue"":55000,""cgstValue"":0,""sgstValue"":0,""igstValue"":9900,""cessValue"":0,""cessNonAdvolValue"":0,""OthValue"":0,""totInvValue"":64900,""transMode"":1,""transDistance"":840", json)
+        Assert.Contains("""mainHsnCode"":84716060,""itemList"":[{""itemNo"":1,""productName"":""Laptop"",""productDesc"":""Laptop computer"",""hsnCode"":8471,""quantity"":2,""qtyUnit"":""NOS"",""taxableAmount"":50000,""sgstRate"":0,""cgstRate"":0,""igstRate"":18", json)
+        Assert.Contains("{""itemNo"":2,""productName"":""Mouse""", json)
+        Assert.Contains("""docNo"":""EW-002"",""docDate"":""09/12/2026""", json)
+        Assert.Contains("""totalValue"":2000,""cgstValue"":50,""sgstValue"":50,""igstValue"":0", json)
+        Assert.EndsWith("""itemList"":[{""itemNo"":1,""productName"":""T-shirt"",""productDesc"":""Cotton T-shirt"",""hsnCode"":6109,""quantity"":40,""qtyUnit"":""PCS"",""taxableAmount"":2000,""sgstRate"":2.5,""cgstRate"":2.5,""igstRate"":0,""cessRate"":0,""cessNonAdvol"":0}]}]}", json)
+    End Sub
+
+    <Fact>
+    Public Sub TheFlagDecidesWhetherTheUserMustBeTheSenderOrTheTransporter()
+        Dim output As String = Nothing
+        Assert.Null(EWay("27DDDPD4567D1Z8", "taxpayer", output))
+        Assert.Contains("Taxpayer's  GSTIN must be same as From_GSTIN in case of 'OutWard' SupplyType in row no. 1", output)
+        Assert.Contains("""transporterId"":""27DDDPD4567D1Z8""", EWay("27DDDPD4567D1Z8", "transporter", output))
+        Assert.Null(EWay("27AAAPA1234A1Z5", "transporter", output))
+        Assert.Contains("Your Trans ID should match with the GSTIN/Transporter ID in Row No. 1", output)
+    End Sub
+
+    <Fact>
+    Public Sub StateNamesMapToTheirCodesAndCodesPassThrough()
+        Dim json As New Csv2Json.JSONClass
+        Assert.Equal("29", json.GetStateCode("Karnataka"))
+        Assert.Equal("26", json.GetStateCode("Dadar and Nagar Haveli"))
+        Assert.Equal("99", json.GetStateCode("OTHER COUNTRIES"))
+        Assert.Equal("07", json.GetStateCode("07"))
+        Assert.Null(json.GetStateCode("Atlantis"))
+    End Sub
+
+    <Fact>
+    Public Sub AnInvoiceTotalThatDoesNotMatchItsLinesIsReported()
+        Dim dir As String = SampleDir()
+        Dim csv As String = Path.Combine(dir, "eway.csv")
+        File.WriteAllText(csv, File.ReadAllText(csv).Replace(",2100,", ",2110,"))
+        Dim output As String = RunExe("Csv2Json.exe", "1 ""x|" & csv & "|27AAAPA1234A1Z5|taxpayer|Apex Traders|12 Market Road|Pune|Maharashtra|411001""", dir)
+        Assert.Contains("In eWAY csv file, 'Total Invoice Value' has Invalid Data in row no. 3", output)
+        Assert.DoesNotContain("'Total Invoice Value' has Invalid Data in row no. 1", output)
     End Sub
 End Class

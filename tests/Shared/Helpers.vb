@@ -10,10 +10,12 @@ Public Module Helpers
         Return dir
     End Function
 
-    ''' <summary>Runs a managed exe under mono; presses Enter on each message box until it exits.</summary>
+    ''' <summary>Runs a managed exe under mono; presses Enter on each message box until it exits, and
+    ''' returns stdout, where each message box's text is traced.</summary>
     Public Function RunExe(exe As String, args As String, workDir As String, Optional timeoutMs As Integer = 60000) As String
         Dim info As New ProcessStartInfo("mono", """" & Path.Combine(BinDir, exe) & """ " & args) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = workDir}
+        info.EnvironmentVariables("MONO_ENV_OPTIONS") = "--trace=M:Microsoft.VisualBasic.Interaction:MsgBox" ' message box texts in stdout
         Using p As Process = Process.Start(info)
             Dim output = p.StandardOutput.ReadToEndAsync()
             Dim waited As Integer = 0
