@@ -92,9 +92,11 @@ Public Class Csv2JsonTests
         Assert.Equal("OE", plain.Rows.Cast(Of DataRow).Single().Item(0))
     End Sub
 
-    ''' <summary>Runs the e-way conversion of the sample bills for a user; returns the JSON, or Nothing, and the messages in output.</summary>
-    Private Shared Function EWay(gstin As String, role As String, ByRef output As String) As String
+    ''' <summary>Runs the e-way conversion of the sample bills, changed by edit if given, for a user;
+    ''' returns the JSON, or Nothing, and the messages in output.</summary>
+    Private Shared Function EWay(gstin As String, role As String, ByRef output As String, Optional edit As Func(Of String, String) = Nothing) As String
         Dim dir As String = SampleDir()
+        If edit IsNot Nothing Then File.WriteAllText(Path.Combine(dir, "eway.csv"), edit(File.ReadAllText(Path.Combine(dir, "eway.csv"))))
         output = RunExe("Csv2Json.exe", "1 ""x|" & Path.Combine(dir, "eway.csv") & "|" & gstin & "|" & role & "|Apex Traders|12 Market Road|Pune|Maharashtra|411001""", dir)
         Dim json As String = Path.Combine(dir, "eway.JSON")
         Return If(File.Exists(json), File.ReadAllText(json), Nothing)
@@ -136,10 +138,8 @@ Public Class Csv2JsonTests
 
     <Fact>
     Public Sub AnInvoiceTotalThatDoesNotMatchItsLinesIsReported()
-        Dim dir As String = SampleDir()
-        Dim csv As String = Path.Combine(dir, "eway.csv")
-        File.WriteAllText(csv, File.ReadAllText(csv).Replace(",2100,", ",2110,"))
-        Dim output As String = RunExe("Csv2Json.exe", "1 ""x|" & csv & "|27AAAPA1234A1Z5|taxpayer|Apex Traders|12 Market Road|Pune|Maharashtra|411001""", dir)
+        Dim output As String = Nothing
+        EWay("27AAAPA1234A1Z5", "taxpayer", output, Function(csv) csv.Replace(",2100,", ",2110,"))
         Assert.Contains("In eWAY csv file, 'Total Invoice Value' has Invalid Data in row no. 3", output)
         Assert.DoesNotContain("'Total Invoice Value' has Invalid Data in row no. 1", output)
     End Sub
