@@ -282,7 +282,7 @@ Partial Public Class JSONClass
                             ' An unmapped supply type only shows a message; execution continues
                             ' and the raw CSV value is written.
                             If strInvtypval.Equals("") Then
-                                MsgBox("Incomplete/Invalid values in Csv CDNR file for Invoice Type : " & DtCSV("InvoiceType") & " and ColumnName : " & Csvcolname & " in Row No. " & DtCSV("seqno") & "")
+                                MsgBox("Incomplete/Invalid values in Csv CDNR file for Invoice Type : " & DtCSV("NoteSupplyType") & " and ColumnName : " & Csvcolname & " in Row No. " & DtCSV("seqno") & "")
 
                             Else
                                 strCsvvalue = strInvtypval

@@ -46,6 +46,20 @@ Public Class Csv2JsonTests
         Assert.Contains("""nil"":{""inv"":[{""nil_amt"":300,""expt_amt"":150,""ngsup_amt"":0,""sply_ty"":""INTRAB2C""}]}", json)
         Assert.Contains("{""num"":2,""hsn_sc"":""8471"",""desc"":""Laptops"",""uqc"":""NOS"",""qty"":1,""val"":1770,""txval"":1500,""iamt"":75", json)
         Assert.Contains("""from"":""INV-001"",""to"":""INV-003"",""totnum"":3", json)
+        Assert.Contains("""b2csa"":[{""omon"":""112026"",""sply_ty"":""INTRA"",""pos"":""27"",""typ"":""OE"",""itms"":[{""rt"":18,""txval"":3000,""camt"":270,""samt"":270,""csamt"":0}]}]", json)
+        Assert.Contains("""ata"":[{""omon"":""102026"",""pos"":""29"",""sply_ty"":""INTER"",""itms"":[{""rt"":18,""ad_amt"":4000,""iamt"":720,""csamt"":0}]}]", json)
+        Assert.Contains("""txpda"":[{""omon"":""092026"",""pos"":""24"",""sply_ty"":""INTER"",""itms"":[{""rt"":12,""ad_amt"":1000,""iamt"":120,""csamt"":0}]}]", json)
+        Assert.Contains("""sbdt"":""19-12-2026"",""itms"":[{""txval"":20000,""rt"":5,""iamt"":1000,""csamt"":0}]}]}]", json)
+        Assert.Contains("""expa"":[{""exp_typ"":""WOPAY"",""inv"":[{""oinum"":""E-201"",""oidt"":""10-11-2026"",""inum"":""E-201R""", json)
+    End Sub
+
+    <Fact>
+    Public Sub UnmappedNoteSupplyTypeIsReportedAndTheRunGoesOn()
+        Dim dir As String = SampleDir()
+        File.AppendAllText(Path.Combine(dir, "CDNR_12.csv"), "24EEEPE5678E1Z9,Surat Textiles,CN-01,2026-12-22,C,24-Gujarat,N,Regular B2B,1180,,18,1000,0" & vbLf)
+        Dim output As String = RunExe("Csv2Json.exe", "0 ""202612|" & dir & "|27AAAPA1234A1Z5""", dir)
+        Assert.Contains("Incomplete/Invalid values in Csv CDNR file for Invoice Type : Regular B2B and ColumnName : NoteSupplyType in Row No. 1", output)
+        Assert.Contains("""inv_typ"":""Regular B2B""", File.ReadAllText(Path.Combine(dir, "Gstr1_122026.json")))
     End Sub
 
     <Fact>
@@ -67,6 +81,16 @@ Public Class Csv2JsonTests
         Assert.Contains("{""sply_ty"":""INTRA"",""typ"":""OE"",""pos"":""27"",""rt"":18,""txval"":1000,""iamt"":0,""camt"":90,""samt"":90", b2cs)
         Assert.Contains("{""sply_ty"":""INTER"",""typ"":""OE"",""pos"":""29"",""rt"":18,""txval"":1000,""iamt"":180,""camt"":0,""samt"":0", b2cs)
         Assert.Contains("""diff_percent"":0.65,""rt"":18,""txval"":1000,""iamt"":0,""camt"":58.5,""samt"":58.5", b2cs)
+    End Sub
+
+    <Fact>
+    Public Sub ExportTaxIsScaledAt65PercentAndNilWithoutPayment()
+        Dim exp As String = Converter().ExpJSONGenerator(Table(
+            {"WPAY", "E-302", "2026-12-20", "10500", "INBOM4", "7654322", "2026-12-21", "65", "5", "10000", "0"},
+            {"WOPAY", "E-303", "2026-12-20", "10000", "INBOM4", "7654323", "2026-12-21", "", "5", "10000", "0"}))
+        Assert.Contains("""sbdt"":""21-12-2026"",""diff_percent"":0.65,""itms"":[{""txval"":10000,""rt"":5,""iamt"":325,", exp)
+        Assert.Contains("""inum"":""E-303""", exp)
+        Assert.Contains("{""txval"":10000,""rt"":5,""iamt"":0,", exp)
     End Sub
 
     <Fact>
