@@ -33,11 +33,18 @@ Public Class Csv2JsonTests
         Return dt
     End Function
 
+    ''' <summary>Runs the GSTR-1 conversion of the December 2026 section CSVs in dir; returns the
+    ''' JSON, or Nothing, and the messages in output.</summary>
+    Private Shared Function Gstr1(dir As String, ByRef output As String) As String
+        output = RunExe("Csv2Json.exe", "0 ""202612|" & dir & "|27AAAPA1234A1Z5""", dir)
+        Dim json As String = Path.Combine(dir, "Gstr1_122026.json")
+        Return If(File.Exists(json), File.ReadAllText(json), Nothing)
+    End Function
+
     <Fact>
     Public Sub Gstr1JobWritesTheSectionsOfTheSampleCsvs()
-        Dim dir As String = SampleDir()
-        RunExe("Csv2Json.exe", "0 ""202612|" & dir & "|27AAAPA1234A1Z5""", dir)
-        Dim json As String = File.ReadAllText(Path.Combine(dir, "Gstr1_122026.json"))
+        Dim output As String = Nothing
+        Dim json As String = Gstr1(SampleDir(), output)
         Assert.StartsWith("{""gstin"":""27AAAPA1234A1Z5"",""fp"":""122026""", json)
         Assert.Contains("""b2b"":[{""ctin"":""27BBBPB2345B1Z6"",""inv"":[{""inum"":""INV-001"",""idt"":""05-12-2026"",""val"":1770,""pos"":""27""", json)
         Assert.Contains("{""num"":1201,""itm_det"":{""rt"":12,""txval"":500,""iamt"":0,""camt"":30,""samt"":30,""csamt"":0}}]},{""inum"":""INV-002""", json)
@@ -57,9 +64,10 @@ Public Class Csv2JsonTests
     Public Sub UnmappedNoteSupplyTypeIsReportedAndTheRunGoesOn()
         Dim dir As String = SampleDir()
         File.AppendAllText(Path.Combine(dir, "CDNR_12.csv"), "24EEEPE5678E1Z9,Surat Textiles,CN-01,2026-12-22,C,24-Gujarat,N,Regular B2B,1180,,18,1000,0" & vbLf)
-        Dim output As String = RunExe("Csv2Json.exe", "0 ""202612|" & dir & "|27AAAPA1234A1Z5""", dir)
+        Dim output As String = Nothing
+        Dim json As String = Gstr1(dir, output)
         Assert.Contains("Incomplete/Invalid values in Csv CDNR file for Invoice Type : Regular B2B and ColumnName : NoteSupplyType in Row No. 1", output)
-        Assert.Contains("""inv_typ"":""Regular B2B""", File.ReadAllText(Path.Combine(dir, "Gstr1_122026.json")))
+        Assert.Contains("""inv_typ"":""Regular B2B""", json)
     End Sub
 
     <Fact>
@@ -67,9 +75,9 @@ Public Class Csv2JsonTests
         Dim dir As String = SampleDir()
         Dim b2b As String = Path.Combine(dir, "B2B_12.csv")
         File.WriteAllText(b2b, File.ReadAllText(b2b).Replace("INV-002", ""))
-        Dim output As String = RunExe("Csv2Json.exe", "0 ""202612|" & dir & "|27AAAPA1234A1Z5""", dir)
+        Dim output As String = Nothing
+        Assert.Null(Gstr1(dir, output))
         Assert.Contains("In Csv B2B file, InvoiceNumber cannot be empty in Row No. 3 Please check file again.", output)
-        Assert.False(File.Exists(Path.Combine(dir, "Gstr1_122026.json")))
     End Sub
 
     <Fact>
