@@ -98,11 +98,12 @@ Public Class Service1
         Dim paramfile As String = "c:\cntr_dir\calrovel.txt"
         StringWriteLine(Logfile, "myProcess starts  " & Now.ToLocalTime.ToString(), True)
         ' Detaching the handler means ticks that fire during a long run call nothing, so runs
-        ' never overlap. The AddHandler at the end of this method restores it, but only if no
-        ' exception escapes before that point.
+        ' never overlap. The AddHandler in the Finally at the end of this method restores it, also
+        ' when an exception escapes.
         RemoveHandler myTimer.Elapsed, AddressOf myTimer_Elapsed
-        ' Set by any successful upload and never reset inside the loop; it gates both the date
-        ' advance below and the rewrite of the schedule file after the loop.
+        Try
+        ' Set by any successful upload and never reset inside the loop; it gates the rewrite of
+        ' the schedule file after the loop.
         Dim pUpload As Boolean = False
 
         Dim lines As List(Of String)
@@ -205,9 +206,11 @@ Public Class Service1
                                 Dim amp As String = parts(13).Trim() & parts(14).Trim()
 
                                 StringWriteLine(Logfile, "file uploading " & nextAmp & " Starts " & Now.ToLocalTime.ToString(), True)
+                                ' Set only by this entry's own upload; it gates this entry's date advance.
+                                Dim mUploaded As Boolean = False
                                 Try
 
-                                    Dim WSclient As New System.Net.WebClient
+                                    Using WSclient As New System.Net.WebClient
                                     Dim Msg As String = ""
                                     Dim webResType As String = If(System.Configuration.ConfigurationManager.AppSettings("UploadUrl"), "https://files.example/api/FileUpload/DDPFileUpload")
                                     ' This ORs TLS 1.2 into a process-wide setting, which affects
@@ -234,16 +237,17 @@ Public Class Service1
 
                                     WSclient.Headers("content-type") = "application/json"
                                     ' WebClient throws a WebException on a failed HTTP status,
-                                    ' which lands in the Catch below and leaves pUpload unchanged.
+                                    ' which lands in the Catch below and leaves pUpload and mUploaded unchanged.
                                     Msg = WSclient.UploadString(webResType, "post", SerializeObject(parameters))
-                                    WSclient.Dispose()
 
                                     StringWriteLine(Logfile, "uploading result " & Msg & "  " & Now.ToLocalTime.ToString(), True)
                                     pUpload = True
+                                    mUploaded = True
+                                    End Using
                                 Catch ex As System.Exception
                                     StringWriteLine(Logfile, ex.Message & " error in uploading  module " & work & " " & Now.ToLocalTime.ToString(), True)
                                 End Try
-                                If (pUpload) Then
+                                If (mUploaded) Then
                                     Try
                                         StringWriteLine(Logfile, "start setting next iawacsddp time " & Now.ToLocalTime.ToString(), True)
 
@@ -314,7 +318,9 @@ Public Class Service1
             StringWriteLine(Logfile, ex.Message & " error in writing next txt file " & ServiceType & " " & Now.ToLocalTime.ToString(), True)
         End Try
         StringWriteLine(Logfile, "exit myprocess", True)
+        Finally
         AddHandler myTimer.Elapsed, New System.Timers.ElapsedEventHandler(AddressOf myTimer_Elapsed)
+        End Try
     End Sub
 
     ''' <summary>

@@ -107,9 +107,10 @@ Public Class Service1
         Dim mlines() As String = File.ReadAllLines(paramfile)
 
         ' With the handler detached, ticks that arrive during a long backup have no subscriber and
-        ' are dropped rather than starting an overlapping pass. The handler is reattached only
-        ' when this method reaches its last line.
+        ' are dropped rather than starting an overlapping pass. The Finally at the end reattaches
+        ' it, also when the pass throws.
         RemoveHandler myTimer.Elapsed, AddressOf myTimer_Elapsed
+        Try
         Dim IsParamChanged As Boolean = False
         For flno As Integer = 0 To mlines.Count - 1
             Dim mid As Int16 = flno
@@ -301,7 +302,9 @@ Public Class Service1
 
         StringWriteLine(Logfile, "exit myprocess", True)
 
+        Finally
         AddHandler myTimer.Elapsed, AddressOf myTimer_Elapsed
+        End Try
     End Sub
     ''' <summary>
     ''' Example: in "ibackup=f0|...|f11|...", field 11 becomes "****". Lines without "=" or with 11

@@ -140,6 +140,9 @@ Module module1
             MsgBox(apitype + " Error occurred. Please check." + ex.Message, vbOKOnly)
         Catch ex As Exception
             MsgBox(apitype + " Error occurred. Please check." + ex.Message, vbOKOnly)
+        Finally
+            request?.Dispose()
+            client.Dispose()
         End Try
     End Function
 

@@ -1,11 +1,12 @@
 Public Class Service002Tests
     Private Const DueLine As String = "iawacsddp=20261130|20261101|c:\cntr_dir|x|x|x|0|x|5|x|DEV01|user01|secret|c:\cntr_dir\|S013011.rar|S013011.txt~C013011.txt"
     Private Const NotDueLine As String = "iawacsddp=20991231|20991201|c:\cntr_dir|x|x|x|0|x|5|x|DEV01|user02|secret|c:\cntr_dir\|S019912.rar|S019912.txt"
+    Private Const RefusedLine As String = "iawacsddp=20261130|20261101|c:\cntr_dir|x|x|x|0|x|5|x|DEV01|user03||c:\cntr_dir\|S033011.rar|S033011.txt" ' no password: the server refuses it
 
     <Fact>
     Public Sub DueLineIsPackedUploadedAndAdvancedOnATick()
         Dim dir As String = EnterServiceWorkDir()
-        File.WriteAllLines("c:\cntr_dir\calrovel.txt", {DueLine, NotDueLine})
+        File.WriteAllLines("c:\cntr_dir\calrovel.txt", {DueLine, NotDueLine, RefusedLine})
         WithStubServer(18291, "u", "p", dir, Sub() StartAndTick(New WindowsService1.Service1()))
         Dim stored As String = Directory.GetFiles(dir, "user01_*.rar").Single()
         Using archive As New IO.Compression.ZipArchive(File.OpenRead(stored))
@@ -14,7 +15,20 @@ Public Class Service002Tests
         Dim lines As String() = File.ReadAllLines("c:\cntr_dir\calrovel.txt")
         Assert.Equal("iawacsddp=20261231000000|20261201000000|c:\cntr_dir|x|x|x|0|x|5|x|DEV01|user01|secret|c:\cntr_dir\|S01311226.rar|S01311226.txt~C01311226.txt~P01311226.txt~PC01311226.txt", lines(0))
         Assert.Equal(NotDueLine, lines(1))
+        Assert.Equal(RefusedLine, lines(2))
+        Assert.Empty(Directory.GetFiles(dir, "user03_*.rar"))
         Assert.Contains("uploading result", File.ReadAllText("C:\cntr_dir\FenmebexLogfile.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ATickThatThrowsLeavesTheTimerRunningLaterPasses()
+        EnterServiceWorkDir()
+        File.WriteAllLines("c:\cntr_dir\calrovel.txt", {"iawacsddp=20261130|20261101|c:\cntr_dir|x|x|x|0|x|5"}) ' due, and too short for the run
+        Dim service As New WindowsService1.Service1()
+        CallPrivate(service, "OnStart", New Object() {New String() {}})
+        Assert.Throws(Of TargetInvocationException)(Sub() CallPrivate(service, "myTimer_Elapsed", Nothing, Nothing))
+        File.WriteAllLines("c:\cntr_dir\calrovel.txt", {NotDueLine})
+        Assert.True(TimerRunsAPass(service, "C:\cntr_dir\FenmebexLogfile.txt"))
     End Sub
 
     Private Shared Function NextDate(period As String, lastdate As String) As String

@@ -23,6 +23,17 @@ Public Class Service003Tests
         Assert.Contains("cloud backup stored", File.ReadAllText("C:\cntr_dir\ServiceLogfile.txt"))
     End Sub
 
+    <Fact>
+    Public Sub ATickThatThrowsLeavesTheTimerRunningLaterPasses()
+        EnterServiceWorkDir()
+        File.WriteAllLines("c:\cntr_dir\hybservice.txt", {NotDueLine.Replace("=20991231000000|", "=2099123x|")}) ' a date that does not parse
+        Dim service As New WindowsService1.Service1()
+        CallPrivate(service, "OnStart", New Object() {New String() {}})
+        Assert.Throws(Of TargetInvocationException)(Sub() CallPrivate(service, "myTimer_Elapsed", Nothing, Nothing))
+        File.WriteAllLines("c:\cntr_dir\hybservice.txt", {NotDueLine})
+        Assert.True(TimerRunsAPass(service, "C:\cntr_dir\ServiceLogfile.txt"))
+    End Sub
+
     <Theory>
     <InlineData("0", "20260410000000", "20260430000000")>
     <InlineData("0", "20260430000000", "20260531000000")>

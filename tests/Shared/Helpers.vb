@@ -56,6 +56,24 @@ Public Module Helpers
         CallPrivate(service, "myTimer_Elapsed", Nothing, Nothing)
     End Sub
 
+    ''' <summary>Lets the service's own timer tick every 50 ms until a pass reaches its end (the log's
+    ''' "exit myprocess"), for at most five seconds, then stops the timer; returns whether one did.</summary>
+    Public Function TimerRunsAPass(service As Object, logFile As String) As Boolean
+        Dim timer As Timers.Timer = service.GetType().GetField("myTimer", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(service)
+        timer.Interval = 50
+        Dim passed As Func(Of Boolean) = Function()
+                                             Using reader As New StreamReader(New FileStream(logFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                                                 Return reader.ReadToEnd().Contains("exit myprocess")
+                                             End Using
+                                         End Function
+        Dim until As DateTime = Now.AddSeconds(5)
+        While Now < until AndAlso Not passed()
+            Threading.Thread.Sleep(50)
+        End While
+        timer.Stop()
+        Return passed()
+    End Function
+
     ''' <summary>Links the stand-ins installed in /cntr_dir under the names Mono looks up in the working folder.</summary>
     Public Sub LinkStubs(workDir As String)
         For Each name As String In {"rar.exe", "AI_SERV.EXE", "CloudBackup.exe"}
