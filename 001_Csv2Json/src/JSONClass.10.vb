@@ -135,9 +135,10 @@ Partial Public Class JSONClass
                         Monthno = "0" & Monthno & ""
                     End If
                     Dim finyear As String = ConvertToString(DtCSV("FinancialYear"))
-                    ' The month comes first and the year part after it, so month 4 and a year part
-                    ' "2017" give "042017".
+                    ' The month comes first and the year after it, so month 4 of "2017-18" gives
+                    ' "042017"; January to March lie in the second year, so month 1 gives "012018".
                     Dim ShortYear = StartLetter(finyear, 4, "AADJA")
+                    If CInt(Monthno) < 4 Then ShortYear = CStr(CInt(ShortYear) + 1)
 
                     Dim FinalMnth = Monthno & ShortYear & ""
                     res = AddDoubleQuotesTostr(dtrowsModi(0)("jsonfieldname")) & ":" & AddDoubleQuotesTostr(FinalMnth) & ","
@@ -148,14 +149,14 @@ Partial Public Class JSONClass
                     ' A Decimal set to Nothing is 0, so a null Rate or GrossAdvanceAdjusted
                     ' produces a tax amount of 0.
                     Dim Rate As Decimal = Nothing
-                    If Not IsDBNull(DtCSV("Rate")) Then
+                    If ConvertToString(DtCSV("Rate")).Trim() <> "" Then
                         Rate = DtCSV("Rate")
                     Else
                         Rate = Nothing
                     End If
 
                     Dim ReceivableValue As Decimal = Nothing
-                    If Not IsDBNull(DtCSV("GrossAdvanceAdjusted")) Then
+                    If ConvertToString(DtCSV("GrossAdvanceAdjusted")).Trim() <> "" Then
                         ReceivableValue = DtCSV("GrossAdvanceAdjusted")
                     Else
                         ReceivableValue = Nothing
@@ -310,10 +311,11 @@ Partial Public Class JSONClass
                     strfinalTxpda = strfinalTxpda & "]},"
                     k = dtjsoncsv.Rows.Count - 1
                 Else
-                    ' The last field drops its trailing comma so the object closes cleanly.
+                    ' The last field drops its trailing comma so the object closes cleanly; a last
+                    ' field that gives no pair drops the comma of the pair before it instead.
                     If k = dtjsoncsv.Rows.Count - 1 Then
                         tempstr = getJsonValuePairtxpda(csvcolname, dtjsoncsv, dtB2Bcsv(dtB2Bcsv1), GSTIN)
-                        tempstr = tempstr.Remove(tempstr.Length - 1)
+                        If tempstr = "" Then strfinalTxpda = strfinalTxpda.Remove(strfinalTxpda.Length - 1) Else tempstr = tempstr.Remove(tempstr.Length - 1)
                     ElseIf k = 0 Then
                         ' Only control row 0 opens the group object; with control rows [f0,
                         ' levelfield, f2] and two data rows, the output is

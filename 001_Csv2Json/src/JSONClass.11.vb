@@ -49,9 +49,8 @@ Partial Public Class JSONClass
 
                     End Select
                 Case "C"
-                    ' Only 65, 0 or blank are accepted. 65 emits the factor 0.65, formatted by the
-                    ' current culture; 0 or blank leaves jsonLine empty so the key is omitted;
-                    ' anything else ends the program.
+                    ' Only 65, 0 or blank are accepted. 65 emits the factor 0.65; 0 or blank leaves
+                    ' jsonLine empty so the key is omitted; anything else ends the program.
                     If Csvcolname = "ApplicablePercentofTaxRate" AndAlso Not IsDBNull(DtCSV("ApplicablePercentofTaxRate")) Then
                         If (DtCSV("ApplicablePercentofTaxRate") = "65" Or
                         DtCSV("ApplicablePercentofTaxRate") = "0" Or
@@ -90,13 +89,13 @@ Partial Public Class JSONClass
                         Dim StrGSTIN1 As String = StartLetter(GSTIN, 2, "AT")
                         Dim CGSTfinal As Decimal = 0
                         ' A null Rate or GrossAdvanceReceived counts as 0, giving zero tax.
-                        If Not (IsDBNull(DtCSV("Rate"))) Then
+                        If ConvertToString(DtCSV("Rate")).Trim() <> "" Then
                             CGSTfinal = DtCSV("Rate")
                         Else
                             CGSTfinal = 0
                         End If
                         Dim CheckGSTfinal As Decimal = 0
-                        If Not (IsDBNull(DtCSV("GrossAdvanceReceived"))) Then
+                        If ConvertToString(DtCSV("GrossAdvanceReceived")).Trim() <> "" Then
                             CheckGSTfinal = DtCSV("GrossAdvanceReceived")
                         Else
                             CheckGSTfinal = 0

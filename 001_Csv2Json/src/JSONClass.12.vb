@@ -289,7 +289,8 @@ Partial Public Class JSONClass
                         Dim month1 As String = DateTime.Parse("1" & OriginalMonth & "1990").Month.ToString()
 
                         ' Single-digit months are padded, so month 4 becomes "04", and the field
-                        ' is that followed by what StartLetter returns for FinancialYear with 4.
+                        ' is that followed by what StartLetter returns for FinancialYear with 4,
+                        ' plus one for January to March, which lie in the second year.
                         If month1.Length = 1 Then
                             month1 = "0" & month1 & ""
 
@@ -298,6 +299,7 @@ Partial Public Class JSONClass
                         Dim Financialyear As String = ConvertToString(DtCSV("FinancialYear"))
 
                         Dim yearend As String = StartLetter(Financialyear, 4, "ATA")
+                        If CInt(month1) < 4 Then yearend = CStr(CInt(yearend) + 1)
 
 
                         Dim monthYR As String = month1 & yearend & ""
@@ -313,14 +315,14 @@ Partial Public Class JSONClass
 
                         ' A blank rate or gross advance counts as zero, which gives a zero tax.
                         Dim rate As Decimal = 0.0
-                        If IsDBNull(DtCSV("Rate")) = False Then
+                        If ConvertToString(DtCSV("Rate")).Trim() <> "" Then
                             rate = DtCSV("Rate")
 
                         Else
                             rate = 0.0
                         End If
                         Dim GrossAdvanceReceived As Decimal = 0.0
-                        If IsDBNull(DtCSV("GrossAdvanceReceived")) = False Then
+                        If ConvertToString(DtCSV("GrossAdvanceReceived")).Trim() <> "" Then
                             GrossAdvanceReceived = DtCSV("GrossAdvanceReceived")
 
                         Else

@@ -32,10 +32,9 @@ Partial Public Class JSONClass
 
                         Dim csvvalue As String = ConvertToString(DtCSV(Csvcolname)).Trim
 
-                        ' This check compares datatype1 to "String" exactly, while the formatting
-                        ' below lowercases it, so a control row typed "string" skips the
-                        ' empty-value stop.
-                        If (csvvalue = "" And DrCSV(0)("datatype1").ToString.Trim = "String") Then
+                        ' This check lowercases datatype1, as the formatting below does, so a
+                        ' control row typed "string" also stops on an empty value.
+                        If (csvvalue = "" And VB.LCase(DrCSV(0)("datatype1").ToString.Trim) = "string") Then
 
                             If IsDBNull(DtCSV("NatureofDocument")) Then
                                 ' End stops the whole program at once, so no partial JSON reaches

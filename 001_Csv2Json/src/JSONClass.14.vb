@@ -233,14 +233,14 @@ Partial Public Class JSONClass
                         End If
 
                     End If
-                    ' ExportType is compared below without trimming and case-sensitively. A null
-                    ' Rate or TaxableValue becomes 0, which makes the computed tax 0.
+                    ' ExportType is compared below without trimming and case-sensitively. A null or
+                    ' blank Rate or TaxableValue becomes 0, which makes the computed tax 0.
                     Dim ExportType As String = ConvertToString(DtCSV.Item("ExportType"))
                     Dim ExchangeRate As Decimal = Nothing
-                    ExchangeRate = If(Not IsDBNull(DtCSV.Item("Rate")), DtCSV.Item("Rate"), 0)
+                    ExchangeRate = If(ConvertToString(DtCSV.Item("Rate")).Trim() <> "", DtCSV.Item("Rate"), 0)
 
                     Dim TaxableValue As Decimal = Nothing
-                    TaxableValue = If(Not IsDBNull(DtCSV.Item("TaxableValue")), DtCSV.Item("TaxableValue"), 0)
+                    TaxableValue = If(ConvertToString(DtCSV.Item("TaxableValue")).Trim() <> "", DtCSV.Item("TaxableValue"), 0)
 
                     Dim IGST As Decimal = Nothing
                     ' Rows exported as WOPAY carry no integrated tax, whatever their rate or

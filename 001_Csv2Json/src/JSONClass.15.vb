@@ -303,13 +303,13 @@ Partial Public Class JSONClass
                             Dim dintCgst As Decimal = 0.0
                             ' A missing Rate or TaxableValue counts as 0, so the tax comes out as
                             ' 0.
-                            If Not (IsDBNull(DtCSV("Rate"))) Then
+                            If ConvertToString(DtCSV("Rate")).Trim() <> "" Then
                                 dintCgst = CDec(DtCSV("Rate"))
                             Else
                                 dintCgst = 0
                             End If
                             Dim dintTaxvalue As Decimal = 0.0
-                            If Not (IsDBNull(DtCSV("TaxableValue"))) Then
+                            If ConvertToString(DtCSV("TaxableValue")).Trim() <> "" Then
                                 dintTaxvalue = CDec(DtCSV("TaxableValue"))
                             Else
                                 dintTaxvalue = 0

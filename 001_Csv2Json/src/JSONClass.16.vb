@@ -115,8 +115,10 @@ Partial Public Class JSONClass
                         End If
                         Dim FinancialYear As String = ConvertToString(DtCSV("FinancialYear"))
                         ' The four-character StartLetter result of FinancialYear follows the
-                        ' month, giving month then year.
+                        ' month, giving month then year; January to March lie in the second year
+                        ' of the financial year, so "2017-18" gives "042017" but "012018".
                         Dim Year As String = StartLetter(FinancialYear, 4, "B2CSA")
+                        If CInt(Month) < 4 Then Year = CStr(CInt(Year) + 1)
                         Dim MonthYear As String = Month & Year & ""
                         strjsonValuePair = AddDoubleQuotesTostr(dr1(0)("jsonfieldname")) & ":" & AddDoubleQuotesTostr(MonthYear) & ","
                     Else
@@ -128,14 +130,14 @@ Partial Public Class JSONClass
                         ' rather than failing.
                         Dim Rate As Decimal
                         Rate = New Decimal
-                        If Not IsDBNull(DtCSV("Rate")) Then
+                        If ConvertToString(DtCSV("Rate")).Trim() <> "" Then
                             Rate = DtCSV("Rate")
                         Else
                             Rate = 0
                         End If
                         Dim TaxableValue As Decimal
                         TaxableValue = New Decimal
-                        If Not IsDBNull(DtCSV("TaxableValue")) Then
+                        If ConvertToString(DtCSV("TaxableValue")).Trim() <> "" Then
                             TaxableValue = DtCSV("TaxableValue")
                         Else
                             TaxableValue = 0
@@ -345,7 +347,7 @@ Partial Public Class JSONClass
         If GSTIN <> "" Then
             If GSTIN.Length = 15 Then
 
-                Dim str12 As String = "[0-9]{2}[(a-z)(A-Z)]{4}[(a-z)(A-Z)(0-9)]{1}\d{4}[(a-z)(A-Z)]{1}[(a-z)(A-Z)(0-9)]{3}"
+                Dim str12 As String = "[0-9]{2}[a-zA-Z]{4}[a-zA-Z0-9]{1}\d{4}[a-zA-Z]{1}[a-zA-Z0-9]{3}"
                 Dim m2 As Regex
                 m2 = New Regex(str12)
                 If m2.Match(GSTIN).Success = True Then

@@ -1607,7 +1607,8 @@ Partial Public Class JSONClass
 
                                         'assessable value + IGST + SGST + CGST + cess + cess non advol + other charges of the item
 
-
+                                        ' An empty tax cell counts as zero for this row.
+                                        totCgst = 0 : totSgst = 0 : totIgst = 0
                                         If Not IsDBNull(ds.Rows(i)("CGSTAmount")) Then
                                             totCgst = ds.Rows(i)("CGSTAmount")
                                         End If

@@ -54,6 +54,7 @@ Partial Public Class JSONClass
             AStateCodeHashtable.Add("rajasthan", "08")
             AStateCodeHashtable.Add("sikkim", "11")
             AStateCodeHashtable.Add("tamil nadu", "33")
+            AStateCodeHashtable.Add("telangana", "36")
             AStateCodeHashtable.Add("tripura", "16")
             AStateCodeHashtable.Add("uttarakhand", "05")
             AStateCodeHashtable.Add("uttar pradesh", "09")
@@ -462,6 +463,11 @@ Module Module1
     ''' index error.
     ''' </summary>
     Sub Main()
+        ' The CSV amounts are read, and the JSON numbers written, with a decimal point whatever the
+        ' machine's culture; dates keep the culture's own format.
+        Dim culture As Globalization.CultureInfo = CType(Globalization.CultureInfo.CurrentCulture.Clone(), Globalization.CultureInfo)
+        culture.NumberFormat = Globalization.CultureInfo.InvariantCulture.NumberFormat
+        Threading.Thread.CurrentThread.CurrentCulture = culture
         Dim args() As String = System.Environment.GetCommandLineArgs()
         Dim cnvrt As String = CStr(args(1)).Trim
         Dim b = CStr(args(2)).Trim

@@ -308,7 +308,7 @@ Partial Public Class JSONClass
                         Dim Drate As Decimal = 0.0
                         ' A missing rate counts as 0, which gives a tax of 0 and, for the item
                         ' number below, the value 1.
-                        If Not IsDBNull(DtCSV("Rate")) Then
+                        If ConvertToString(DtCSV("Rate")).Trim() <> "" Then
                             Drate = DtCSV("Rate")
                         Else
                             Drate = 0.0
@@ -388,12 +388,10 @@ Partial Public Class JSONClass
                                 Case 0.25D
                                     jsvalues = 26
                                 Case Else
-                                    ' The rate is rounded to a whole number and "01" is joined on
-                                    ' as text, then the string is converted back to Integer. Rate
-                                    ' 18 gives "1801", so 1801; rate 5 gives 501. Convert.ToInt32
-                                    ' on a Decimal rounds halves to even, so 2.5 gives 2 and then
-                                    ' 201.
-                                    jsvalues = Convert.ToInt32(Drate) & "01"
+                                    ' The code is rate × 100 + 1, as for the two rates above: rate
+                                    ' 18 gives 1801, rate 5 gives 501 and rate 2.5 gives 251, apart
+                                    ' from rate 2's 201.
+                                    jsvalues = Drate * 100 + 1
                             End Select
 
                             strjval += AddDoubleQuotesTostr(dr(0)("jsonfieldname")) & ":" & jsvalues & ","
@@ -408,7 +406,7 @@ Partial Public Class JSONClass
                             Dim Taxablevalue As Decimal = 0
                             ' A missing taxable value counts as 0, so every tax amount for the row
                             ' comes out as 0.
-                            If Not IsDBNull(DtCSV("TaxableValue")) Then
+                            If ConvertToString(DtCSV("TaxableValue")).Trim() <> "" Then
                                 Taxablevalue = DtCSV("TaxableValue")
                             Else
                                 Taxablevalue = 0

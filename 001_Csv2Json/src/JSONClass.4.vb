@@ -185,7 +185,7 @@ Partial Public Class JSONClass
                             ' Here ctin is the group value passed down from the grouping branch,
                             ' so this keeps only that group's rows, e.g. one invoice's item lines.
                             ' Each line is written by a recursive call reading row i.
-                            Dim selectedincrementrows As DataRow() = crtdt1.Select(secondsortvalue + "='" + ctin + "'")
+                            Dim selectedincrementrows As DataRow() = crtdt1.Select(secondsortvalue + "='" + ctin.Replace("'", "''") + "'")
                             For i = 0 To selectedincrementrows.Length - 1
                                 strfinal = strfinal + "{"
                                 ProcessDtCSVJSON(ctin, dtjsoncsv, selectedincrementrows, intstrt, i, firstsortvalue, secondsortvalue, Gstin, CsvFileName)
@@ -201,7 +201,7 @@ Partial Public Class JSONClass
                             ' is then removed and "]}," closes the enclosing array and object.
                             For i = 0 To ctinlist1.Count - 1
                                 strfinal = strfinal + "{"
-                                Dim selectedrows As DataRow() = crtdt1.Select(strcsvcolumnname + "='" + ctinlist1.Item(i) + "'")
+                                Dim selectedrows As DataRow() = crtdt1.Select(strcsvcolumnname + "='" + ctinlist1.Item(i).Replace("'", "''") + "'")
                                 ProcessDtCSVJSON(ctinlist1.Item(i), dtjsoncsv, selectedrows, intstrt, 0, firstsortvalue, secondsortvalue, Gstin, CsvFileName)
                                 strfinal = strfinal + "]},"
                             Next
@@ -242,7 +242,8 @@ Partial Public Class JSONClass
             Next
         Catch ex As Exception
             MsgBox("ERROR_MESSAGE ( " & ex.Message & " )" & vbCrLf & vbCrLf & "STACK_TRACE  (" & ex.StackTrace.ToString & " )")
-
+            ' The buffer holds a broken section, so the run ends here, as for invalid values.
+            End
         End Try
 
         ' Returns the shared buffer, so recursive callers ignore this value and only top-level

@@ -185,7 +185,7 @@ Partial Public Class JSONClass
                         ' A null Rate counts as zero, which makes every tax amount below zero and
                         ' gives the incremental field the value 1.
                         Dim rate As Decimal = 0
-                        If Not IsDBNull(DtCSV("Rate")) Then
+                        If ConvertToString(DtCSV("Rate")).Trim() <> "" Then
                             rate = CDec(DtCSV("Rate"))
                         Else
                             rate = 0
@@ -261,12 +261,10 @@ Partial Public Class JSONClass
 
 
                                 Case Else
-                                    ' For any other rate, the rate is rounded to a whole number,
-                                    ' "01" is appended as text, and the result is converted back
-                                    ' to Integer. So rate 18 gives "18" & "01" = 1801, and rate 5
-                                    ' gives 501. Convert.ToInt32 rounds a half to even, so rate
-                                    ' 2.5 becomes 2 and yields 201.
-                                    Incrementalfield = Convert.ToInt32(rate) & "01"
+                                    ' For any other rate the code is rate × 100 + 1, as for the two
+                                    ' rates above: rate 18 gives 1801, rate 5 gives 501 and rate 2.5
+                                    ' gives 251, apart from rate 2's 201.
+                                    Incrementalfield = rate * 100 + 1
 
                             End Select
 
@@ -278,7 +276,7 @@ Partial Public Class JSONClass
                             Dim TV As Decimal = 0
                             ' A null TaxableValue counts as zero.
                             Dim tax_amnt As Decimal = 0
-                            If Not IsDBNull(DtCSV("TaxableValue")) Then
+                            If ConvertToString(DtCSV("TaxableValue")).Trim() <> "" Then
                                 TV = CDec(DtCSV("TaxableValue"))
                             Else
                                 TV = 0

@@ -338,7 +338,7 @@ Partial Public Class JSONClass
                     ' A null rate is treated as 0, so the computed tax becomes 0 instead of
                     ' failing.
                     Dim dtRate As New Decimal
-                    If Not IsDBNull(DtCSV("Rate")) Then
+                    If ConvertToString(DtCSV("Rate")).Trim() <> "" Then
                         dtRate = CDec(DtCSV("Rate"))
                     Else
                         dtRate = 0D
@@ -383,7 +383,7 @@ Partial Public Class JSONClass
 
                         Dim posval As String = StartLetter(pos, 2, "CDNR")
                         Dim dtTaxableValue As New Decimal
-                        If Not IsDBNull(DtCSV("TaxableValue")) Then
+                        If ConvertToString(DtCSV("TaxableValue")).Trim() <> "" Then
                             dtTaxableValue = CDec(DtCSV("TaxableValue"))
                         Else
                             dtTaxableValue = 0D

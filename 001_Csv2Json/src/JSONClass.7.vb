@@ -242,7 +242,7 @@ Partial Public Class JSONClass
                     ' A missing rate counts as zero, so every tax amount computed from it becomes
                     ' 0.
                     Dim decRate As Decimal = New Decimal
-                    If Not IsDBNull(DtCSV("Rate")) Then
+                    If ConvertToString(DtCSV("Rate")).Trim() <> "" Then
                         decRate = DtCSV("Rate")
                     Else
                         decRate = New Decimal
@@ -274,7 +274,7 @@ Partial Public Class JSONClass
                         strSupplyType = ConvertToString(DtCSV("SupplyType"))
 
                         Dim decVal As Decimal = New Decimal
-                        If Not IsDBNull(DtCSV("TaxableValue")) Then
+                        If ConvertToString(DtCSV("TaxableValue")).Trim() <> "" Then
                             decVal = DtCSV("TaxableValue")
                         Else
                             decVal = New Decimal

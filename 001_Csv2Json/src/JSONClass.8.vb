@@ -268,7 +268,7 @@ Partial Public Class JSONClass
                     Dim Rate As Decimal = New Decimal()
                     ' A missing rate counts as 0, which in turn gives item number 1 and a tax
                     ' amount of 0.
-                    If Not IsDBNull(DtCSV("Rate")) Then
+                    If ConvertToString(DtCSV("Rate")).Trim() <> "" Then
                         Rate = DtCSV("Rate")
                     Else
                         Rate = 0.0
@@ -295,7 +295,7 @@ Partial Public Class JSONClass
 
                         ' A missing taxable value counts as 0, so the tax amount becomes 0.
                         Dim TaxableValue As Decimal = New Decimal()
-                        If Not IsDBNull(DtCSV("TaxableValue")) Then
+                        If ConvertToString(DtCSV("TaxableValue")).Trim() <> "" Then
                             TaxableValue = DtCSV("TaxableValue")
                         Else
                             TaxableValue = 0.0
@@ -313,10 +313,9 @@ Partial Public Class JSONClass
                             If DtCSV("ApplicablePercentofTaxRate") = "0" Or DtCSV("ApplicablePercentofTaxRate").trim = "" Then
                                 retiveTaxAmount = Math.Round((Rate * TaxableValue / 100), 2)
                             Else
-                                ' With the 65 entry the same row gives 180 × 0.65 = 117.00. The
-                                ' 0.65 literal is a Double, so this product and its rounding are
-                                ' done in Double before being stored back as Decimal.
-                                retiveTaxAmount = Math.Round((Rate * TaxableValue / 100) * 0.65, 2)
+                                ' With the 65 entry the same row gives 180 × 0.65 = 117.00, computed
+                                ' and rounded in Decimal.
+                                retiveTaxAmount = Math.Round((Rate * TaxableValue / 100) * 0.65D, 2)
                             End If
                         End If
 

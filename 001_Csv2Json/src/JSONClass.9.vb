@@ -263,12 +263,12 @@ Partial Public Class JSONClass
                             Dim GrossAdvanceAdjusted As Decimal
                             ' A null Rate or GrossAdvanceAdjusted counts as 0, which gives zero
                             ' tax.
-                            If Not IsDBNull(DtCSV("Rate")) Then
+                            If ConvertToString(DtCSV("Rate")).Trim() <> "" Then
                                 Rate = DtCSV("Rate")
                             Else
                                 Rate = 0
                             End If
-                            If Not IsDBNull(DtCSV("GrossAdvanceAdjusted")) Then
+                            If ConvertToString(DtCSV("GrossAdvanceAdjusted")).Trim() <> "" Then
                                 GrossAdvanceAdjusted = DtCSV("GrossAdvanceAdjusted")
                             Else
                                 GrossAdvanceAdjusted = 0

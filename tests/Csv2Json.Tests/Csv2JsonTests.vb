@@ -35,8 +35,8 @@ Public Class Csv2JsonTests
 
     ''' <summary>Runs the GSTR-1 conversion of the December 2026 section CSVs in dir; returns the
     ''' JSON, or Nothing, and the messages in output.</summary>
-    Private Shared Function Gstr1(dir As String, ByRef output As String) As String
-        output = RunExe("Csv2Json.exe", "0 ""202612|" & dir & "|27AAAPA1234A1Z5""", dir)
+    Private Shared Function Gstr1(dir As String, ByRef output As String, Optional locale As String = Nothing) As String
+        output = RunExe("Csv2Json.exe", "0 ""202612|" & dir & "|27AAAPA1234A1Z5""", dir, locale:=locale)
         Dim json As String = Path.Combine(dir, "Gstr1_122026.json")
         Return If(File.Exists(json), File.ReadAllText(json), Nothing)
     End Function
@@ -58,6 +58,37 @@ Public Class Csv2JsonTests
         Assert.Contains("""txpda"":[{""omon"":""092026"",""pos"":""24"",""sply_ty"":""INTER"",""itms"":[{""rt"":12,""ad_amt"":1000,""iamt"":120,""csamt"":0}]}]", json)
         Assert.Contains("""sbdt"":""19-12-2026"",""itms"":[{""txval"":20000,""rt"":5,""iamt"":1000,""csamt"":0}]}]}]", json)
         Assert.Contains("""expa"":[{""exp_typ"":""WOPAY"",""inv"":[{""oinum"":""E-201"",""oidt"":""10-11-2026"",""inum"":""E-201R""", json)
+    End Sub
+
+    <Fact>
+    Public Sub AmountsKeepTheirDecimalPointUnderACommaCulture()
+        Dim dir As String = SampleDir()
+        File.AppendAllText(Path.Combine(dir, "AT_12.csv"), "27-Maharashtra,65,18,1000,0" & vbLf)
+        Dim output As String = Nothing
+        Dim json As String = Gstr1(dir, output, "de_DE.UTF-8")
+        Assert.Contains("""at"":[{""pos"":""27"",""sply_ty"":""INTRA"",""diff_percent"":0.65,""itms"":[{""rt"":18,""ad_amt"":1000,""iamt"":0,""camt"":58.5,""samt"":58.5,""csamt"":0}]}]", json)
+    End Sub
+
+    <Fact>
+    Public Sub ABlankRateTextCountsAsZeroTax()
+        Dim dir As String = SampleDir()
+        Dim exp As String = Path.Combine(dir, "EXP_12.csv")
+        File.WriteAllText(exp, File.ReadAllText(exp).Replace(",,5,20000,", ",,"""",20000,")) ' a quoted empty Rate cell
+        Dim output As String = Nothing
+        Assert.Contains("""sbdt"":""19-12-2026"",""itms"":[{""txval"":20000,""rt"":0,""iamt"":0,""csamt"":0}]}]}]", Gstr1(dir, output))
+    End Sub
+
+    <Fact>
+    Public Sub JanuaryToMarchLieInTheSecondYearOfTheFinancialYear()
+        Dim dir As String = SampleDir()
+        For Each edit As String() In {({"B2CSA_12.csv", "November", "January"}), ({"ATA_12.csv", "October", "February"}), ({"AADJA_12.csv", "September", "March"})}
+            File.WriteAllText(Path.Combine(dir, edit(0)), File.ReadAllText(Path.Combine(dir, edit(0))).Replace(edit(1), edit(2)))
+        Next
+        Dim output As String = Nothing
+        Dim json As String = Gstr1(dir, output)
+        Assert.Contains("""b2csa"":[{""omon"":""012027""", json)
+        Assert.Contains("""ata"":[{""omon"":""022027""", json)
+        Assert.Contains("""txpda"":[{""omon"":""032027""", json)
     End Sub
 
     <Fact>
@@ -164,15 +195,19 @@ Public Class Csv2JsonTests
         Assert.Equal("29", json.GetStateCode("Karnataka"))
         Assert.Equal("26", json.GetStateCode("Dadar and Nagar Haveli"))
         Assert.Equal("99", json.GetStateCode("OTHER COUNTRIES"))
+        Assert.Equal("36", json.GetStateCode("Telangana"))
         Assert.Equal("07", json.GetStateCode("07"))
         Assert.Null(json.GetStateCode("Atlantis"))
     End Sub
 
     <Fact>
-    Public Sub AnInvoiceTotalThatDoesNotMatchItsLinesIsReported()
+    Public Sub InvoiceTotalsAreCheckedAgainstTheirLines()
         Dim output As String = Nothing
         EWay("27AAAPA1234A1Z5", "taxpayer", output, Function(csv) csv.Replace(",2100,", ",2110,"))
         Assert.Contains("In eWAY csv file, 'Total Invoice Value' has Invalid Data in row no. 3", output)
         Assert.DoesNotContain("'Total Invoice Value' has Invalid Data in row no. 1", output)
+        ' The mouse line made tax-free, its IGST cell left empty: the first bill's total is 64000.
+        Dim json As String = EWay("27AAAPA1234A1Z5", "taxpayer", output, Function(csv) csv.Replace(",64900,", ",64000,").Replace("5000,0+0+18+0+0,0,0,900,", "5000,0+0+0+0+0,0,0,,"))
+        Assert.Contains("""igstValue"":9000,""cessValue"":0,""cessNonAdvolValue"":0,""OthValue"":0,""totInvValue"":64000,", json)
     End Sub
 End Class

@@ -11,11 +11,13 @@ Public Module Helpers
     End Function
 
     ''' <summary>Runs a managed exe under mono; presses Enter on each message box until it exits, and
-    ''' returns stdout, where each message box's text is traced.</summary>
-    Public Function RunExe(exe As String, args As String, workDir As String, Optional timeoutMs As Integer = 60000) As String
+    ''' returns stdout, where each message box's text is traced. A locale such as de_DE.UTF-8 sets
+    ''' the child's culture.</summary>
+    Public Function RunExe(exe As String, args As String, workDir As String, Optional timeoutMs As Integer = 60000, Optional locale As String = Nothing) As String
         Dim info As New ProcessStartInfo("mono", """" & Path.Combine(BinDir, exe) & """ " & args) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = workDir}
         info.EnvironmentVariables("MONO_ENV_OPTIONS") = "--trace=M:Microsoft.VisualBasic.Interaction:MsgBox" ' message box texts in stdout
+        If locale IsNot Nothing Then info.EnvironmentVariables("LC_ALL") = locale
         Using p As Process = Process.Start(info)
             Dim output = p.StandardOutput.ReadToEndAsync()
             Dim waited As Integer = 0
