@@ -23,12 +23,8 @@ Public Class Service002Tests
     <Fact>
     Public Sub ATickThatThrowsLeavesTheTimerRunningLaterPasses()
         EnterServiceWorkDir()
-        File.WriteAllLines("c:\cntr_dir\calrovel.txt", {"iawacsddp=20261130|20261101|c:\cntr_dir|x|x|x|0|x|5"}) ' due, and too short for the run
-        Dim service As New WindowsService1.Service1()
-        CallPrivate(service, "OnStart", New Object() {New String() {}})
-        Assert.Throws(Of TargetInvocationException)(Sub() CallPrivate(service, "myTimer_Elapsed", Nothing, Nothing))
-        File.WriteAllLines("c:\cntr_dir\calrovel.txt", {NotDueLine})
-        Assert.True(TimerRunsAPass(service, "C:\cntr_dir\FenmebexLogfile.txt"))
+        Assert.True(PassesRunAfterAThrowingTick(New WindowsService1.Service1(), "c:\cntr_dir\calrovel.txt",
+            "iawacsddp=20261130|20261101|c:\cntr_dir|x|x|x|0|x|5", NotDueLine, "C:\cntr_dir\FenmebexLogfile.txt")) ' due, and too short for the run
     End Sub
 
     Private Shared Function NextDate(period As String, lastdate As String) As String

@@ -26,12 +26,8 @@ Public Class Service003Tests
     <Fact>
     Public Sub ATickThatThrowsLeavesTheTimerRunningLaterPasses()
         EnterServiceWorkDir()
-        File.WriteAllLines("c:\cntr_dir\hybservice.txt", {NotDueLine.Replace("=20991231000000|", "=2099123x|")}) ' a date that does not parse
-        Dim service As New WindowsService1.Service1()
-        CallPrivate(service, "OnStart", New Object() {New String() {}})
-        Assert.Throws(Of TargetInvocationException)(Sub() CallPrivate(service, "myTimer_Elapsed", Nothing, Nothing))
-        File.WriteAllLines("c:\cntr_dir\hybservice.txt", {NotDueLine})
-        Assert.True(TimerRunsAPass(service, "C:\cntr_dir\ServiceLogfile.txt"))
+        Assert.True(PassesRunAfterAThrowingTick(New WindowsService1.Service1(), "c:\cntr_dir\hybservice.txt",
+            NotDueLine.Replace("=20991231000000|", "=2099123x|"), NotDueLine, "C:\cntr_dir\ServiceLogfile.txt")) ' a date that does not parse
     End Sub
 
     <Theory>

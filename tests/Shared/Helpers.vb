@@ -58,9 +58,15 @@ Public Module Helpers
         CallPrivate(service, "myTimer_Elapsed", Nothing, Nothing)
     End Sub
 
-    ''' <summary>Lets the service's own timer tick every 50 ms until a pass reaches its end (the log's
-    ''' "exit myprocess"), for at most five seconds, then stops the timer; returns whether one did.</summary>
-    Public Function TimerRunsAPass(service As Object, logFile As String) As Boolean
+    ''' <summary>Starts a service in the working folder on a schedule whose pass throws and runs one
+    ''' tick; then, with the good schedule in place, lets the service's own timer tick every 50 ms
+    ''' until a pass reaches its end (the log's "exit myprocess"), for at most five seconds, and
+    ''' stops the timer. Returns whether a pass did.</summary>
+    Public Function PassesRunAfterAThrowingTick(service As Object, schedule As String, throwingLine As String, goodLine As String, logFile As String) As Boolean
+        File.WriteAllLines(schedule, {throwingLine})
+        CallPrivate(service, "OnStart", New Object() {New String() {}})
+        Assert.Throws(Of TargetInvocationException)(Sub() CallPrivate(service, "myTimer_Elapsed", Nothing, Nothing))
+        File.WriteAllLines(schedule, {goodLine})
         Dim timer As Timers.Timer = service.GetType().GetField("myTimer", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(service)
         timer.Interval = 50
         Dim passed As Func(Of Boolean) = Function()
