@@ -22,32 +22,30 @@ Module module1
         Dim Args As String() = Environment.GetCommandLineArgs()
         ' GetCommandLineArgs puts the executable path in Args(0), so Args(1) is the first user
         ' argument; with no argument this throws and no upload runs.
-        Dim dynFilePath As String = Args(1).Trim()
-        Dim jsodynInput = File.ReadAllText(dynFilePath)
-        Dim idx As Short = dynFilePath.LastIndexOf("\")
+        Dim settingsFile As String = Args(1).Trim()
+        Dim settingsText = File.ReadAllText(settingsFile)
         ' The settings must hold at least eleven fields in this order, or the indexing below
         ' throws; fields are not trimmed, so a trailing newline in the file stays part of the last
         ' URL.
-        Dim values As String() = jsodynInput.Split("|"c)
+        Dim values As String() = settingsText.Split("|"c)
         Dim userName As String = values(0)
         Dim password As String = values(1)
         Dim responsefile As String = values(2)
-        Dim enviType As String = values(3)
-        Dim sourceFile As String = values(4)
-        Dim stockFile As String = values(5)
-        Dim invoiceFile As String = values(6)
+        Dim customerCode As String = values(3)
+        Dim stockFile As String = values(4)
+        Dim invoiceFile As String = values(5)
+        Dim grnFile As String = values(6)
         Dim tokenUrl As String = values(7)
         Dim stockUrl As String = values(8)
         Dim invUrl As String = values(9)
         Dim grnUrl As String = values(10)
 
-        Dim customerCode As String = ""
         ' Each Wait blocks until that upload finishes, so the three requests run strictly in this
-        ' order and append to the response file in this order. enviType fills CallApi's last
-        ' parameter, customercode, so it is sent as a header whenever it is non-empty.
-        CallApi(userName, password, sourceFile, "stock", responsefile, tokenUrl, stockUrl, invUrl, grnUrl, enviType).Wait()
-        CallApi(userName, password, invoiceFile, "grn", responsefile, tokenUrl, stockUrl, invUrl, grnUrl, enviType).Wait()
-        CallApi(userName, password, stockFile, "invoice", responsefile, tokenUrl, stockUrl, invUrl, grnUrl, enviType).Wait()
+        ' order and append to the response file in this order. customerCode fills CallApi's last
+        ' parameter, so it is sent as a header whenever it is non-empty.
+        CallApi(userName, password, stockFile, "stock", responsefile, tokenUrl, stockUrl, invUrl, grnUrl, customerCode).Wait()
+        CallApi(userName, password, grnFile, "grn", responsefile, tokenUrl, stockUrl, invUrl, grnUrl, customerCode).Wait()
+        CallApi(userName, password, invoiceFile, "invoice", responsefile, tokenUrl, stockUrl, invUrl, grnUrl, customerCode).Wait()
 
     End Sub
 
@@ -108,7 +106,7 @@ Module module1
             ' Step 3: Use token to call another API
             request = New HttpRequestMessage(HttpMethod.Post, fileUrl)
             request.Headers.Add("Authorization", $"Bearer {accessToken}")
-            ' The header is added only for a non-empty value, so an empty environment field sends
+            ' The header is added only for a non-empty value, so an empty customer-code field sends
             ' no customer-code header.
             If Not String.IsNullOrEmpty(customercode) Then
                 request.Headers.Add("customer-code", customercode)
