@@ -49,7 +49,6 @@ Public Class Service1
             Dim words As String() = lines(i).Split(New Char() {"="c})
             Dim parts() As String = words(1).Split(New Char() {"|"c})
 
-            Dim work As String = words(0).Trim().ToLower()
             ' Field 8 is converted implicitly from text, so a non-numeric value throws
             ' InvalidCastException.
             Dim Interval As Integer = parts(8)
@@ -57,7 +56,7 @@ Public Class Service1
         Next
         ' lines(0) needs at least one line, so an empty schedule file makes OnStart throw at this
         ' point.
-        StringWriteLine(Logfile, MaskSecrets(lines(0).ToString) & " " & Now.ToLocalTime.ToString(), True)
+        StringWriteLine(Logfile, MaskSecrets(lines(0)) & " " & Now.ToLocalTime.ToString(), True)
         SchedulerProcess()
     End Sub
     Sub SchedulerProcess()
@@ -113,9 +112,7 @@ Public Class Service1
             Dim words As String() = lines(i).Split(New Char() {"="c})
             Dim parts() As String = words(1).Split(New Char() {"|"c})
 
-            Dim counter As Int16 = i
             Dim work As String = words(0).Trim().ToLower()
-            Dim dtInterval As TimeSpan = TimeSpan.FromDays(1)
             Dim dt As String = Now.ToLocalTime.ToString("yyyyMMddHHmmss")
             Dim dt0 As String = Now.ToLocalTime.ToString("yyyyMMddHHmmss")
             ' Field 0 is the due date, padded to 14 digits; a value starting with "Next" leaves
@@ -132,9 +129,8 @@ Public Class Service1
                 Case "iawacsddp"
                     ' Folder and archive name are joined without a separator, so field 13 must end
                     ' with its own backslash; the same holds for each file in field 15.
-                    Dim nextAmp As String = parts(13).Trim() & parts(14).Trim()
+                    Dim archivePath As String = parts(13).Trim() & parts(14).Trim()
                     Dim srcFolder As String = parts(13).Trim()
-                    Dim rarFile As String = parts(15).Trim()
                     Dim Files() As String = parts(15).Trim().Split(New Char() {"~"c})
                     Dim mrarpath As String = "c:\cntr_dir\rar.exe"
                     ' This is an ordinal-style compare of fixed-width yyyyMMdd digits. The entry
@@ -175,17 +171,17 @@ Public Class Service1
 
                         End Try
                         If mProcessExecute Then
-                            StringWriteLine(Logfile, nextAmp & " " & Now.ToLocalTime.ToString(), True)
+                            StringWriteLine(Logfile, archivePath & " " & Now.ToLocalTime.ToString(), True)
                             For j As Integer = 0 To Files.Count - 1
-                                StringWriteLine(Logfile, "zip file " & nextAmp & " adding " & Now.ToLocalTime.ToString(), True)
+                                StringWriteLine(Logfile, "zip file " & archivePath & " adding " & Now.ToLocalTime.ToString(), True)
                                 Dim zfilename As String = srcFolder & Files(j)
                                 ' Each listed file that exists gets its own rar.exe run. The
                                 ' switch "a" adds to the archive, -ep drops stored paths, and -dh
                                 ' opens files that are in use; missing files are skipped.
                                 If File.Exists(zfilename) Then
                                     StringWriteLine(Logfile, "adding " & zfilename & " adding " & Now.ToLocalTime.ToString(), True)
-                                    Dim srcFileinfo As String = " a -ep -dh """ & nextAmp & """ """ & zfilename & """"
-                                    Dim p As Process = Process.Start(New ProcessStartInfo() With {.FileName = mrarpath, .Arguments = srcFileinfo, .WindowStyle = ProcessWindowStyle.Hidden})
+                                    Dim rarArguments As String = " a -ep -dh """ & archivePath & """ """ & zfilename & """"
+                                    Dim p As Process = Process.Start(New ProcessStartInfo() With {.FileName = mrarpath, .Arguments = rarArguments, .WindowStyle = ProcessWindowStyle.Hidden})
                                     p.WaitForExit()
                                     p.Close()
                                     p.Dispose()
@@ -193,8 +189,8 @@ Public Class Service1
                             Next
 
                             ' The upload is attempted only if rar produced the archive.
-                            If File.Exists(nextAmp) Then
-                                StringWriteLine(Logfile, "zip file " & nextAmp & " processed " & Now.ToLocalTime.ToString(), True)
+                            If File.Exists(archivePath) Then
+                                StringWriteLine(Logfile, "zip file " & archivePath & " processed " & Now.ToLocalTime.ToString(), True)
 
                                 Dim DeveloperID As String
                                 Dim UserID As String
@@ -203,20 +199,19 @@ Public Class Service1
                                 DeveloperID = parts(10).Trim()
                                 UserID = parts(11).Trim()
                                 Password = parts(12).Trim()
-                                Dim amp As String = parts(13).Trim() & parts(14).Trim()
 
-                                StringWriteLine(Logfile, "file uploading " & nextAmp & " Starts " & Now.ToLocalTime.ToString(), True)
+                                StringWriteLine(Logfile, "file uploading " & archivePath & " Starts " & Now.ToLocalTime.ToString(), True)
                                 ' Set only by this entry's own upload; it gates this entry's date advance.
                                 Dim mUploaded As Boolean = False
                                 Try
 
                                     Using WSclient As New System.Net.WebClient
                                     Dim Msg As String = ""
-                                    Dim webResType As String = If(System.Configuration.ConfigurationManager.AppSettings("UploadUrl"), "https://files.example/api/FileUpload/DDPFileUpload")
+                                    Dim uploadUrl As String = If(System.Configuration.ConfigurationManager.AppSettings("UploadUrl"), "https://files.example/api/FileUpload/DDPFileUpload")
                                     ' This ORs TLS 1.2 into a process-wide setting, which affects
                                     ' every later connection made by the service.
                                     System.Net.ServicePointManager.SecurityProtocol = System.Net.ServicePointManager.SecurityProtocol Or System.Net.SecurityProtocolType.Tls12
-                                    Dim _FileStream As FileStream = File.OpenRead(nextAmp)
+                                    Dim _FileStream As FileStream = File.OpenRead(archivePath)
                                     ' The array has Length elements because VB bounds are
                                     ' inclusive. A zero-byte archive gives ufile(-1), an empty
                                     ' array.
@@ -238,7 +233,7 @@ Public Class Service1
                                     WSclient.Headers("content-type") = "application/json"
                                     ' WebClient throws a WebException on a failed HTTP status,
                                     ' which lands in the Catch below and leaves pUpload and mUploaded unchanged.
-                                    Msg = WSclient.UploadString(webResType, "post", SerializeObject(parameters))
+                                    Msg = WSclient.UploadString(uploadUrl, "post", SerializeObject(parameters))
 
                                     StringWriteLine(Logfile, "uploading result " & Msg & "  " & Now.ToLocalTime.ToString(), True)
                                     pUpload = True
@@ -256,12 +251,12 @@ Public Class Service1
                                         ' ParseExact needs.
                                         Dim PrevTime As String = Strings.Left(parts(1) + "00000000", 14)
                                         Dim TransTime As String = Strings.Left(parts(1) + "00000000", 14)
-                                        Dim ddmmyy As String = Strings.Left(parts(0) + "000000", 14)
+                                        Dim DueDate As String = Strings.Left(parts(0) + "000000", 14)
                                         StringWriteLine(Logfile, "line no 147 " & Now.ToLocalTime.ToString(), True)
                                         StringWriteLine(Logfile, "line no 149 " & Now.ToLocalTime.ToString(), True)
                                         ' PrevTime and TransTime are passed ByRef and come back
                                         ' reset to the first day of the new period's month.
-                                        Dim LastDate As String = NextDateByPeriod(PrevTime, TransTime, ddmmyy, utype, mRepeat)
+                                        Dim LastDate As String = NextDateByPeriod(PrevTime, TransTime, DueDate, utype, mRepeat)
                                         ' The new archive name is S, then the PrevTime day, then
                                         ' the LastDate day, month and two-digit year. For example,
                                         ' PrevTime day 01 with LastDate day 30, month 06 and year
@@ -270,7 +265,7 @@ Public Class Service1
                                         StringWriteLine(Logfile, "line no 151 " & Now.ToLocalTime.ToString(), True)
                                         parts(1) = PrevTime
                                         parts(0) = LastDate
-                                        ' nextAmp was built from the old field 14, so this run's
+                                        ' archivePath was built from the old field 14, so this run's
                                         ' archive keeps the old name and the new name is used at
                                         ' the next due run.
                                         parts(14) = nrarFile
@@ -281,9 +276,9 @@ Public Class Service1
                                             ' This builds four tilde-separated names (S, C, P, PC)
                                             ' with the same date suffix and a .txt extension; they
                                             ' become the files packed on the next run.
-                                            Dim nextDate As String = amplist(j) & Mid(PrevTime, 7, 2) & Mid(LastDate, 7, 2) & Mid(LastDate, 5, 2) & Mid(LastDate, 3, 2) & ".txt"
-                                            StringWriteLine(Logfile, "mop2b(y) " & amplist(j) & " " & nextDate & " " & Now.ToLocalTime.ToString(), True)
-                                            plist = plist + IIf(plist.Length = 0, "", "~") + nextDate
+                                            Dim nextFile As String = amplist(j) & Mid(PrevTime, 7, 2) & Mid(LastDate, 7, 2) & Mid(LastDate, 5, 2) & Mid(LastDate, 3, 2) & ".txt"
+                                            StringWriteLine(Logfile, "mop2b(y) " & amplist(j) & " " & nextFile & " " & Now.ToLocalTime.ToString(), True)
+                                            plist = plist + IIf(plist.Length = 0, "", "~") + nextFile
                                         Next
                                         parts(15) = plist
                                         StringWriteLine(Logfile, "line no 162 " & Now.ToLocalTime.ToString(), True)
@@ -304,13 +299,13 @@ Public Class Service1
                     End If
 
             End Select
-            StringWriteLine(Logfile, i.ToString & " process last " & MaskSecrets(lines(i).ToString) & " " & Now.ToLocalTime.ToString(), True)
+            StringWriteLine(Logfile, i.ToString & " process last " & MaskSecrets(lines(i)) & " " & Now.ToLocalTime.ToString(), True)
         Next
         Try
             ' Lines that were not due or failed are written back unchanged; the file is rewritten
             ' only when some upload succeeded.
             If pUpload Then
-                StringWriteLine(Logfile, MaskSecrets(lines(0).ToString) & " " & Now.ToLocalTime.ToString(), True)
+                StringWriteLine(Logfile, MaskSecrets(lines(0)) & " " & Now.ToLocalTime.ToString(), True)
                 File.WriteAllLines(paramfile, lines.ToArray())
                 StringWriteLine(Logfile, " writing new lines to calrovel " & Now.ToLocalTime.ToString(), True)
             End If
@@ -330,8 +325,8 @@ Public Class Service1
     Function CheckInternetConnection(Optional ByVal mPortNo As Int16 = 80) As String
         Dim mstatus As String
         Try
-            Dim newlient As New Net.Sockets.TcpClient("www.google.com", mPortNo)
-            newlient.Close()
+            Dim client As New Net.Sockets.TcpClient("www.google.com", mPortNo)
+            client.Close()
             mstatus = "Y"
         Catch ex As Exception
             mstatus = "N"
@@ -416,18 +411,17 @@ Public Class Service1
         ' minus one day is the end of lastdate's month. If lastdate already is that month end at
         ' midnight, a second 30-day step yields the end of the next month.
         If UploadPeriod = "0" Then
-            Dim apocalypse As DateTime = DateTime.ParseExact(lastdate, "yyyyMMddHHmmss", Nothing)
-            Dim nextMidDate As DateTime = DateTime.ParseExact(apocalypse.Year & Right(apocalypse.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
+            Dim lastDateTime As DateTime = DateTime.ParseExact(lastdate, "yyyyMMddHHmmss", Nothing)
+            Dim nextMidDate As DateTime = DateTime.ParseExact(lastDateTime.Year & Right(lastDateTime.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
             nextMidDate = nextMidDate + System.TimeSpan.FromDays(30)
             Dim nextLastDate As DateTime = DateTime.ParseExact(nextMidDate.Year & Right(nextMidDate.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
             nextLastDate = nextLastDate - System.TimeSpan.FromDays(1)
-            If nextLastDate = apocalypse Then
+            If nextLastDate = lastDateTime Then
                 nextMidDate = nextMidDate + System.TimeSpan.FromDays(30)
                 nextLastDate = DateTime.ParseExact(nextMidDate.Year & Right(nextMidDate.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
                 nextLastDate = nextLastDate - System.TimeSpan.FromDays(1)
             End If
 
-            NewDateTime = nextLastDate.ToString("yyyyMMddHHmmss")
             NewDateTime = Left(nextLastDate.ToString("yyyyMMddHHmmss"), 8) & "000000"
             PrevTime = Left(NewDateTime, 6) & "01000000"
             TransTime = Left(NewDateTime, 6) & "01000000"
@@ -436,18 +430,18 @@ Public Class Service1
         ' 01. A day of 15 or later moves to this month's end with trans day 16, and an earlier day
         ' moves to this month's 15th.
         If UploadPeriod = "1" Then
-            Dim apocalypse As DateTime = DateTime.ParseExact(lastdate, "yyyyMMddHHmmss", Nothing)
-            Dim nextMidDate As DateTime = DateTime.ParseExact(apocalypse.Year & Right(apocalypse.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
+            Dim lastDateTime As DateTime = DateTime.ParseExact(lastdate, "yyyyMMddHHmmss", Nothing)
+            Dim nextMidDate As DateTime = DateTime.ParseExact(lastDateTime.Year & Right(lastDateTime.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
             nextMidDate = nextMidDate + System.TimeSpan.FromDays(30)
             Dim nextLastDate As DateTime = DateTime.ParseExact(nextMidDate.Year & Right(nextMidDate.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
             nextLastDate = nextLastDate - System.TimeSpan.FromDays(1)
             Dim LastDay As Integer = nextLastDate.Day
             Dim nextTransDay As String = "01"
-            If nextLastDate = apocalypse Then
+            If nextLastDate = lastDateTime Then
                 nextLastDate = DateTime.ParseExact(nextMidDate.Year & Right(nextMidDate.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
             Else
-                nextMidDate = DateTime.ParseExact(apocalypse.Year & Right(apocalypse.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
-                If apocalypse.Day >= 15 Then
+                nextMidDate = DateTime.ParseExact(lastDateTime.Year & Right(lastDateTime.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
+                If lastDateTime.Day >= 15 Then
                     nextTransDay = "16"
                     ' LastDay is always 28 to 31, so concatenating it gives two digits.
                     nextLastDate = DateTime.ParseExact(nextMidDate.Year & Right(nextMidDate.Month + 100, 2) & LastDay & "000000", "yyyyMMddHHmmss", Nothing)
@@ -455,7 +449,6 @@ Public Class Service1
                     nextLastDate = DateTime.ParseExact(nextMidDate.Year & Right(nextMidDate.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
                 End If
             End If
-            NewDateTime = nextLastDate.ToString("yyyyMMddHHmmss")
             NewDateTime = Left(nextLastDate.ToString("yyyyMMddHHmmss"), 8) & "000000"
             PrevTime = Left(NewDateTime, 6) & "01000000"
             TransTime = Left(NewDateTime, 6) & nextTransDay & "000000"
@@ -463,8 +456,8 @@ Public Class Service1
         ' Daily: the result is the day after lastdate, and both ByRef values become the first of
         ' that day's month.
         If UploadPeriod = "2" Then
-            Dim apocalypse As DateTime = DateTime.ParseExact(lastdate, "yyyyMMddHHmmss", Nothing)
-            Dim nextDate As DateTime = apocalypse + System.TimeSpan.FromDays(1)
+            Dim lastDateTime As DateTime = DateTime.ParseExact(lastdate, "yyyyMMddHHmmss", Nothing)
+            Dim nextDate As DateTime = lastDateTime + System.TimeSpan.FromDays(1)
             NewDateTime = Left(nextDate.ToString("yyyyMMddHHmmss"), 8) & "000000"
             PrevTime = Left(NewDateTime, 6) & "01000000"
             TransTime = PrevTime
