@@ -43,12 +43,10 @@ Public Class Service1
 
         For flno As Integer = 0 To mlines.Count - 1
             Dim mline() As String = mlines(flno).Split("=")
-            Dim mProcess As String = mline(0)
 
             Dim marr() As String = mline(1).Split("|")
-            Dim mkey As String = mProcess.Trim.ToLower
-            Dim mHours As Integer = CInt(marr(8))
-            IntervalList.Add(mHours)
+            Dim mInterval As Integer = CInt(marr(8))
+            IntervalList.Add(mInterval)
         Next
 
         StringWriteLine(Logfile, mlines.Count.ToString & " " & Now.ToLocalTime.ToString, True)
@@ -64,11 +62,11 @@ Public Class Service1
             ' Example: intervals 60 and 90 give 30, so the timer fires every 30 minutes and each
             ' schedule is checked at least as often as its own interval. An empty list makes
             ' GetHCF throw, which lands in the Catch below.
-            Dim mHoursCommon As Integer = GetHCF(IntervalList)
+            Dim mIntervalCommon As Integer = GetHCF(IntervalList)
 
             ' Interval is in milliseconds and the schedule values are in minutes, so 30 becomes
             ' 1,800,000 ms.
-            myTimer.Interval = 60000 * mHoursCommon
+            myTimer.Interval = 60000 * mIntervalCommon
 
             myTimer.Start()
             ' Use autoReset = true to loop continuously.
@@ -113,19 +111,18 @@ Public Class Service1
         Try
         Dim IsParamChanged As Boolean = False
         For flno As Integer = 0 To mlines.Count - 1
-            Dim mid As Int16 = flno
             Dim mline() As String = mlines(flno).Split("=")
             Dim mProcess As String = mline(0)
 
             Dim marr() As String = mline(1).Split("|")
             Dim mkey As String = mProcess.Trim.ToLower
             ' Defaults to one minute and is replaced by field 8 once the line turns out to be due.
-            Dim mHours As TimeSpan = TimeSpan.FromMinutes(1)
+            Dim mInterval As TimeSpan = TimeSpan.FromMinutes(1)
             Dim mCurrentDate As Date = Now.ToLocalTime
 
             ' Set one minute in the past so that a line whose field 0 starts with "Next" counts as
             ' due on the first pass.
-            Dim mParamDate As Date = Now.ToLocalTime - mHours
+            Dim mParamDate As Date = Now.ToLocalTime - mInterval
 
             If marr(0).StartsWith("Next") = False Then
                 ' Field 0 is padded with zeros to 14 digits, so an eight-digit yyyyMMdd value
@@ -152,11 +149,10 @@ Public Class Service1
                     If (mCurrentDate >= mParamDate) Then
                         StringWriteLine(Logfile, "entering  param " & MaskPassword(mlines(flno)) & " " & Now.ToLocalTime.ToString, True)
 
-                        mHours = TimeSpan.FromMinutes(CInt(marr(8)))
-                        Dim mLabel As String = marr(6)
+                        mInterval = TimeSpan.FromMinutes(CInt(marr(8)))
                         Dim mConvert As String = marr(7)
-                        ' Field 9 is used as the directory the archive is written into.
-                        Dim BackupType As String = marr(9)
+                        ' Field 9 is the directory the archive is written into.
+                        Dim ArchiveFolder As String = marr(9)
 
                         Dim ClientID As String = marr(10)
                         Dim Password As String = marr(11)
@@ -165,10 +161,10 @@ Public Class Service1
                         Dim TableNamesTxt() As String = marr(12).Split(",")
                         Dim TableNamesDBF() As String = marr(13).Split(",")
 
-                        ' Example: BackupType "D:\bk", BackupName "db" and a time of 14:30:05 give
+                        ' Example: ArchiveFolder "D:\bk", BackupName "db" and a time of 14:30:05 give
                         ' "D:\bk\db_<yyyyMMdd>_143005.rar". The seconds keep archives from
                         ' separate runs on the same day apart.
-                        Dim backupfilenameRar = BackupType.Trim & "\" & BackupName & "_" & Left(mCurrentDate.ToString("yyyyMMddHHmmss"), 8) & "_" & Right(mCurrentDate.ToString("yyyyMMddHHmmss"), 6) & ".rar"
+                        Dim backupfilenameRar = ArchiveFolder.Trim & "\" & BackupName & "_" & Left(mCurrentDate.ToString("yyyyMMddHHmmss"), 8) & "_" & Right(mCurrentDate.ToString("yyyyMMddHHmmss"), 6) & ".rar"
 
                         StringWriteLine(Logfile, "start backup " & backupfilenameRar & " " & Now.ToLocalTime.ToString, True)
                         Dim IsBackup As Boolean = False
@@ -180,9 +176,9 @@ Public Class Service1
                             ' -dh opening files that are held open elsewhere.
                             For i As Integer = 0 To TableNamesTxt.Count - 1
                                 Dim filename As String = "c:\cntr_dir\rar.exe"
-                                Dim filearguments = BackupFolderDBF & "\" & TableNamesTxt(i) & ".dbf"
+                                Dim tablefile = BackupFolderDBF & "\" & TableNamesTxt(i) & ".dbf"
 
-                                Dim args As String = " a -ep -dh """ & backupfilenameRar & """ """ & filearguments & """"
+                                Dim args As String = " a -ep -dh """ & backupfilenameRar & """ """ & tablefile & """"
 
                                 Dim proc As Process = Process.Start(New ProcessStartInfo With {.FileName = filename, .Arguments = args,
             .WindowStyle = ProcessWindowStyle.Hidden})
@@ -197,9 +193,9 @@ Public Class Service1
 
                             For i As Integer = 0 To TableNamesDBF.Count - 1
                                 Dim filename As String = "c:\cntr_dir\rar.exe"
-                                Dim filearguments = BackupFolderTxt & "\" & TableNamesDBF(i) & ".dbf"
+                                Dim tablefile = BackupFolderTxt & "\" & TableNamesDBF(i) & ".dbf"
 
-                                Dim args As String = " a -ep -dh """ & backupfilenameRar & """ """ & filearguments & """"
+                                Dim args As String = " a -ep -dh """ & backupfilenameRar & """ """ & tablefile & """"
 
                                 Dim proc As Process = Process.Start(New ProcessStartInfo With {.FileName = filename, .Arguments = args,
             .WindowStyle = ProcessWindowStyle.Hidden})
@@ -265,7 +261,7 @@ Public Class Service1
                             ' run is 02:07 the following day.
                             mCurrentDate = Now.ToLocalTime
 
-                            Dim mnewdate As Date = mCurrentDate + mHours
+                            Dim mnewdate As Date = mCurrentDate + mInterval
                             Dim mNextDateStr As String = mnewdate.ToString("yyyyMMddHHmmss")
                             ' Field 1 gets the finish time in the culture's general date format,
                             ' and field 0 the 14-digit next-run time. Because field 0 no longer
@@ -289,7 +285,7 @@ Public Class Service1
 
             End Select
 
-            StringWriteLine(Logfile, flno.ToString & " process last " & MaskPassword(mlines(flno).ToString) & " " & Now.ToLocalTime.ToString, True)
+            StringWriteLine(Logfile, flno.ToString & " process last " & MaskPassword(mlines(flno)) & " " & Now.ToLocalTime.ToString, True)
 
         Next
 
@@ -388,7 +384,7 @@ Public Class Service1
                 Dim mno = NosList(ino)
                 Dim RmDR As Integer = 0
                 ' Only the remainder is used; the quotient is ignored.
-                Dim mDR As Integer = Math.DivRem(mno, fno, RmDR)
+                Math.DivRem(mno, fno, RmDR)
                 If RmDR <> 0 Then
                     AllNosDivided = False
                     Exit For
@@ -418,97 +414,92 @@ Public Class Service1
             ' The 15th of lastdate's month plus 30 days always lands in the next month. Its first
             ' day minus one day is then the last day of lastdate's month: April gives May 1 minus
             ' one day, which is April 30. Right(Month + 100, 2) turns month 4 into "04".
-            Dim mdate1 As Date = Date.ParseExact(CStr(nextdate1.Year) & Right(nextdate1.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
+            Dim mdate1 As Date = Date.ParseExact(nextdate1.Year & Right(nextdate1.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
             Dim mdate2 As Date = mdate1 + TimeSpan.FromDays(30)
-            ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
+            ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
             ReturnDate = ReturnDate - TimeSpan.FromDays(1)
             ' The comparison includes the time, so it only matches when lastdate is already that
             ' month end at 00:00:00. The result then moves on to the end of the following month.
             If ReturnDate = nextdate1 Then
                 mdate2 = mdate2 + TimeSpan.FromDays(30)
-                ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
+                ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
                 ReturnDate = ReturnDate - TimeSpan.FromDays(1)
             End If
-            NextTIme = ReturnDate.ToString("yyyyMMddHHmmss")
-            ' Only this assignment counts, and it keeps the date with the time forced to midnight.
+            ' The date is kept with the time forced to midnight.
             NextTIme = Left(ReturnDate.ToString("yyyyMMddHHmmss"), 8) & "000000"
         End If
 
         If UploadPeriod = "1" Then  'Monthly twice
 
             nextdate1 = Date.ParseExact(lastdate, "yyyyMMddHHmmss", Nothing)
-            Dim mdate1 As Date = Date.ParseExact(CStr(nextdate1.Year) & Right(nextdate1.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
+            Dim mdate1 As Date = Date.ParseExact(nextdate1.Year & Right(nextdate1.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
             Dim mdate2 As Date = mdate1 + TimeSpan.FromDays(30)
 
-            ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
+            ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
             ReturnDate = ReturnDate - TimeSpan.FromDays(1)
             Dim mday As Integer = ReturnDate.Day
             ' Twice a month the checkpoints are the 15th and the month end. From a month end the
             ' next date is the 15th of the next month. Day 20 of April gives April 30, and day 10
             ' gives the 15th.
             If ReturnDate = nextdate1 Then
-                ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
+                ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
 
             Else
 
 
-                mdate2 = Date.ParseExact(CStr(nextdate1.Year) & Right(nextdate1.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
+                mdate2 = Date.ParseExact(nextdate1.Year & Right(nextdate1.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
 
                 If nextdate1.Day >= 15 Then
 
 
-                    ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & mday & "000000", "yyyyMMddHHmmss", Nothing)
+                    ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & mday & "000000", "yyyyMMddHHmmss", Nothing)
 
                 Else
 
-                    ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
+                    ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
 
                 End If
 
             End If
 
-            NextTIme = ReturnDate.ToString("yyyyMMddHHmmss")
             NextTIme = Left(ReturnDate.ToString("yyyyMMddHHmmss"), 8) & "000000"
         End If
 
         If UploadPeriod = "2" Then ' weekly
 
             nextdate1 = Date.ParseExact(lastdate, "yyyyMMddHHmmss", Nothing)
-            Dim mdate1 As Date = Date.ParseExact(CStr(nextdate1.Year) & Right(nextdate1.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
+            Dim mdate1 As Date = Date.ParseExact(nextdate1.Year & Right(nextdate1.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
             Dim mdate2 As Date = mdate1 + TimeSpan.FromDays(30)
 
-            ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
+            ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
             ReturnDate = ReturnDate - TimeSpan.FromDays(1)
             Dim mday As Integer = ReturnDate.Day
             If ReturnDate = nextdate1 Then
-                ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & "07000000", "yyyyMMddHHmmss", Nothing)
+                ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & "07000000", "yyyyMMddHHmmss", Nothing)
 
             Else
 
-                mdate2 = Date.ParseExact(CStr(nextdate1.Year) & Right(nextdate1.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
-                Dim mcheck As Boolean = True
-                ' mcheck is always True, so each branch simply tests its condition. The weekly
-                ' checkpoints are the 7th, 15th, 22nd and month end: day 10 gives the 15th, day 22
-                ' the month end, and a month end the 7th of the next month.
-                If mcheck = (nextdate1.Day > 21) Then
+                mdate2 = Date.ParseExact(nextdate1.Year & Right(nextdate1.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
+                ' The weekly checkpoints are the 7th, 15th, 22nd and month end: day 10 gives the
+                ' 15th, day 22 the month end, and a month end the 7th of the next month.
+                If nextdate1.Day > 21 Then
 
 
-                    ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & mday & "000000", "yyyyMMddHHmmss", Nothing)
-                ElseIf mcheck = (nextdate1.Day > 14) Then
+                    ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & mday & "000000", "yyyyMMddHHmmss", Nothing)
+                ElseIf nextdate1.Day > 14 Then
 
-                    ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & "22000000", "yyyyMMddHHmmss", Nothing)
-                ElseIf mcheck = (nextdate1.Day > 6) Then
+                    ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & "22000000", "yyyyMMddHHmmss", Nothing)
+                ElseIf nextdate1.Day > 6 Then
 
-                    ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
+                    ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & "15000000", "yyyyMMddHHmmss", Nothing)
                 Else
 
-                    ReturnDate = Date.ParseExact(CStr(mdate2.Year) & Right(mdate2.Month + 100, 2) & "07000000", "yyyyMMddHHmmss", Nothing)
+                    ReturnDate = Date.ParseExact(mdate2.Year & Right(mdate2.Month + 100, 2) & "07000000", "yyyyMMddHHmmss", Nothing)
 
                 End If
 
             End If
 
-            NextTIme = ReturnDate.ToString("yyyyMMddHHmmss")
             NextTIme = Left(ReturnDate.ToString("yyyyMMddHHmmss"), 8) & "000000"
 
         End If
@@ -519,7 +510,6 @@ Public Class Service1
             ' Daily: the day after lastdate at midnight.
             nextdate1 = Date.ParseExact(lastdate, "yyyyMMddHHmmss", Nothing) + TimeSpan.FromDays(1)
 
-            NextTIme = nextdate1.ToString("yyyyMMddHHmmss")
             NextTIme = Left(nextdate1.ToString("yyyyMMddHHmmss"), 8) & "000000"
 
         End If
@@ -528,7 +518,6 @@ Public Class Service1
 
             ' Ignores lastdate and returns tomorrow at midnight.
             Dim mNextDAte As Date = Now.ToLocalTime + TimeSpan.FromDays(1)
-            NextTIme = mNextDAte.ToString("yyyyMMddHHmmss")
             NextTIme = Left(mNextDAte.ToString("yyyyMMddHHmmss"), 8) & "000000"
         End If
 
@@ -537,7 +526,6 @@ Public Class Service1
 
             ' Example: mRepeat 90 at 10:15:40 gives 11:45 with the seconds set to 00.
             Dim mNextDAte As Date = Now.ToLocalTime + TimeSpan.FromMinutes(mRepeat)
-            NextTIme = mNextDAte.ToString("yyyyMMddHHmmss")
             NextTIme = Left(mNextDAte.ToString("yyyyMMddHHmmss"), 12) & "00"
         End If
 
@@ -545,7 +533,6 @@ Public Class Service1
 
             ' The current time plus mRepeat days, returned at midnight.
             Dim mNextDAte As Date = Now.ToLocalTime + TimeSpan.FromDays(mRepeat)
-            Dim mdatst = mNextDAte.ToShortDateString
             NextTIme = Left(mNextDAte.ToString("yyyyMMddHHmmss"), 8) & "000000"
         End If
 
