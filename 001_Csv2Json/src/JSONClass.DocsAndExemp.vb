@@ -113,21 +113,21 @@ Partial Public Class JSONClass
 
                             ' NA is the net count, TotalNumber minus Cancelled, with nulls as 0;
                             ' for example 50 issued and 3 cancelled gives 47.
-                            Dim Extraction As Integer = 0
+                            Dim TotalNumber As Integer = 0
                             If IsDBNull(DtCSV("TotalNumber")) = False Then
-                                Extraction = DtCSV("TotalNumber")
+                                TotalNumber = DtCSV("TotalNumber")
                             Else
-                                Extraction = 0
+                                TotalNumber = 0
                             End If
-                            Dim Send_cancel As Integer = 0
+                            Dim Cancelled As Integer = 0
 
                             If IsDBNull(DtCSV("Cancelled")) = False Then
-                                Send_cancel = DtCSV("Cancelled")
+                                Cancelled = DtCSV("Cancelled")
                             Else
-                                Send_cancel = 0
+                                Cancelled = 0
                             End If
 
-                            Dim totnet As Integer = Extraction - Send_cancel
+                            Dim totnet As Integer = TotalNumber - Cancelled
                             Str = AddDoubleQuotesTostr(DrCSV(0)("jsonfieldname")) & ":" & totnet & ","
                         Else
                             ' Any other method C column gets the row's 1-based position within its

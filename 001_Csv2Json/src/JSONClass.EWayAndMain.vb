@@ -458,9 +458,9 @@ Module Module1
 
     ''' <summary>
     ''' args(1) is the mode, "0" for GSTR1 and "1" for e-way bill. args(2) is a pipe-separated list
-    ''' of the CSV file, the JSON file and the GSTIN. Mode "1" also needs six more fields:
-    ''' tax-or-transport flag, legal name, address, place, state and pincode. Fewer fields cause an
-    ''' index error.
+    ''' of the period (yyyyMM, read in mode 0 only), the CSV folder (mode 0) or e-way bill CSV file
+    ''' (mode 1), and the GSTIN. Mode "1" also needs six more fields: tax-or-transport flag, legal
+    ''' name, address, place, state and pincode. Fewer fields cause an index error.
     ''' </summary>
     Sub Main()
         ' The CSV amounts are read, and the JSON numbers written, with a decimal point whatever the
@@ -469,15 +469,15 @@ Module Module1
         culture.NumberFormat = Globalization.CultureInfo.InvariantCulture.NumberFormat
         Threading.Thread.CurrentThread.CurrentCulture = culture
         Dim args() As String = System.Environment.GetCommandLineArgs()
-        Dim cnvrt As String = CStr(args(1)).Trim
-        Dim b = CStr(args(2)).Trim
+        Dim cnvrt As String = args(1).Trim
+        Dim b = args(2).Trim
         Dim vArr() As String = b.Split("|")
 
-        Dim csvfilename As String = vArr(0).Trim
-        Dim jsonfilename As String = vArr(1).Trim
+        Dim enddate As String = vArr(0).Trim
+        Dim csvpath As String = vArr(1).Trim
         Dim ID As String = vArr(2).Trim
 
-        Dim CSVOrEwaybill As String = ""
+        Dim TaxOrTrans As String = ""
         Dim legalname As String = ""
         Dim address As String = ""
         Dim place As String = ""
@@ -485,7 +485,7 @@ Module Module1
         Dim pincode As String = ""
 
         If cnvrt = "1" Then
-            CSVOrEwaybill = vArr(3).Trim
+            TaxOrTrans = vArr(3).Trim
             legalname = vArr(4).Trim
             address = vArr(5).Trim
             place = vArr(6).Trim
@@ -494,36 +494,36 @@ Module Module1
         End If
 
         If cnvrt = "0" Then
-            mclass.GSTR1_To_Json(jsonfilename, jsonfilename, csvfilename, ID)
+            mclass.GSTR1_To_Json(csvpath, csvpath, enddate, ID)
         ElseIf cnvrt = "1" Then
-            Dim str1 = jsonfilename.IndexOf(".")
+            Dim dotIndex = csvpath.IndexOf(".")
             ' The output name is everything before the first dot plus ".JSON", so "bills.csv"
             ' becomes "bills.JSON". A name without a dot makes IndexOf return -1, and Left raises
             ' an ArgumentException.
-            Dim strJ As String = Left(jsonfilename, str1) & ".JSON"
+            Dim jsonfile As String = Left(csvpath, dotIndex) & ".JSON"
 
             ' A single-row table that carries the party details from the command line into the
             ' e-way bill conversion.
-            Dim EWayJson As DataTable = New DataTable()
-            EWayJson.Columns.Add("GSTIN")
-            EWayJson.Columns.Add("LegalName")
-            EWayJson.Columns.Add("Address")
-            EWayJson.Columns.Add("Place")
-            EWayJson.Columns.Add("State")
-            EWayJson.Columns.Add("Pincode")
-            EWayJson.Columns.Add("TaxOrTrans")
+            Dim UserFields As DataTable = New DataTable()
+            UserFields.Columns.Add("GSTIN")
+            UserFields.Columns.Add("LegalName")
+            UserFields.Columns.Add("Address")
+            UserFields.Columns.Add("Place")
+            UserFields.Columns.Add("State")
+            UserFields.Columns.Add("Pincode")
+            UserFields.Columns.Add("TaxOrTrans")
 
-            Dim newrow As DataRow = EWayJson.NewRow()
+            Dim newrow As DataRow = UserFields.NewRow()
             newrow("GSTIN") = ID
             newrow("LegalName") = legalname
             newrow("Address") = address
             newrow("Place") = place
             newrow("State") = state
             newrow("Pincode") = pincode
-            newrow("TaxOrTrans") = CSVOrEwaybill
-            EWayJson.Rows.Add(newrow)
+            newrow("TaxOrTrans") = TaxOrTrans
+            UserFields.Rows.Add(newrow)
 
-            mclass.EWayBill_To_Json(jsonfilename, strJ, EWayJson)
+            mclass.EWayBill_To_Json(csvpath, jsonfile, UserFields)
 
         End If
 
