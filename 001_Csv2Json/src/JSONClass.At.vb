@@ -177,8 +177,6 @@ Partial Public Class JSONClass
                     End
                 End If
 
-                Dim dtctin As New DataTable
-                Dim Dtpan = dtat.Clone()
                 Dim DtB2Brow = dtat.Select("PlaceOfSupply ='" + uniquelistJSONGstnct(l) + "'")
                 Dim sortColumn As String = "PlaceOfSupply"
                 ' Each call returns the whole strfinalAt buffer, not just this group, so after the

@@ -22,7 +22,6 @@ Partial Public Class JSONClass
         dtata = AddSequenceNoColomnDt(dtata)
 
 
-        Dim AppendJsonData As New List(Of String)
 
 
 
@@ -40,7 +39,6 @@ Partial Public Class JSONClass
 
             For k = 0 To OriginalMalist.Count - 1
 
-                Dim monthwisedataDt As New DataTable
 
                 Dim monthwisedata() = dtata.Select("OriginalMonth='" & OriginalMalist(k) & "'")
                 Dim originalPos As List(Of String) = getUniquevalueforvaluelist(OriginalMalist(k), monthwisedata, "OriginalMonth", "OriginalPlaceOfSupply", "ATA")
@@ -55,9 +53,6 @@ Partial Public Class JSONClass
                     End If
 
 
-                    Dim monthwisedataDt1 As New DataTable
-                    Dim monthwisedataDtstr As DataTable = dtata.Clone
-                    Dim PosDt As New DataTable
                     Dim monthwisedataStr() = monthwisedata.CopyToDataTable.Select("OriginalPlaceOfSupply ='" & originalPos(j) & "'")
 
                     ' Each call appends to strfinalAta and returns the whole accumulated text, so

@@ -126,8 +126,6 @@ Partial Public Class JSONClass
                         MsgBox("In Csv B2B file, GSTIN/UIN of Recipient :" + Chr(34) + Ctinlist.Item(num1) + Chr(34) + " is invalid.Please check file again.")
                         End
                     End If
-                    Dim crtdt1 As DataTable = New DataTable()
-                    Dim dtB2B1 As DataTable = dtB2B.Clone
                     Dim selectedrows As DataRow() = dtB2B.Select("GSTINUINOfRecipient ='" + Ctinlist.Item(num1) + "'")
                     ' Each call returns the entire shared strfinal, so tempstr after the last
                     ' recipient already holds every recipient's objects.
@@ -276,8 +274,6 @@ Partial Public Class JSONClass
 
                     End If
 
-                    Dim crtdt1 As DataTable = New DataTable()
-                    Dim dtB2ba1 As DataTable = dtB2ba.Clone()
                     Dim selectedrows As DataRow() = dtB2ba.Select("GSTINUINOfRecipient ='" + Ctinlist.Item(num1) + "'")
                     ' Groups by recipient, then by original invoice number, instead of the invoice
                     ' number used for B2B.
@@ -325,8 +321,6 @@ Partial Public Class JSONClass
                 hsnjsonlist = GetUniquevaluelist(dtHsn, "HSN", "HSN")
                 Dim tempstr As String = ""
                 For num1 = 0 To hsnjsonlist.Count - 1
-                    Dim crtdt1 As DataTable = New DataTable()
-                    Dim dtHsn1 As DataTable = dtHsn.Clone
                     Dim selectedrows As DataRow() = dtHsn.Select("HSN ='" + hsnjsonlist.Item(num1) + "'")
 
                     ' Only the first row of each HSN group is checked, so its UQC stands for the

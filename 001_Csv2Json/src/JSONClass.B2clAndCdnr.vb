@@ -39,8 +39,6 @@ Partial Public Class JSONClass
                     End
                 End If
 
-                Dim dtPosgroupwise As New DataTable
-                Dim dtPosgroupwise1 = dtB2cl.Clone
 
                 Dim Rows() As DataRow = dtB2cl.Select("PlaceOfSupply ='" & Posl(i) & "'")
                 ' Each call appends to strfinalB2cl and returns the whole accumulated text, so
@@ -200,8 +198,6 @@ Partial Public Class JSONClass
                     End
                 End If
 
-                Dim dtPosgroupwise As New DataTable
-                Dim dtPosgroupwise1 = dtB2cla.Clone
                 Dim Rows() As DataRow = dtB2cla.Select("OriginalPlaceOfSupply ='" & Posl(i) & "'")
                 strpos = ProcessDtCSVJSONB2cl(Posl(i), dtjsonstructb2cl, Rows, 0, 0, "OriginalPlaceOfSupply", "OriginalInvoiceNumber", "B2CLA")
 
@@ -470,8 +466,6 @@ Partial Public Class JSONClass
 
                 End If
 
-                Dim dtGstingroupwise As New DataTable
-                Dim dtGstingroupwise1 = dtCdnr.Clone
                 Dim Rows() As DataRow = dtCdnr.Select("GSTINUINofRecipient ='" & Uinrcpntl(i) & "'")
                 ' strGstin keeps only the text returned by the last call, and that text is what
                 ' gets closed into the array below.

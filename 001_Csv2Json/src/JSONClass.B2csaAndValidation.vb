@@ -213,7 +213,6 @@ Partial Public Class JSONClass
         DtJSONControlB2csa = DtJSONControl.Select("CSVfilename='b2csa'").CopyToDataTable
         dtata = SetColHeadings(dtata, DtJSONControlB2csa)
         dtata = AddSequenceNoColomnDt(dtata)
-        Dim strarrayb2cs1 As New List(Of String)
 
         Dim strFinalB2csaArray As String = ""
         If dtata.Rows.Count > 0 Then

@@ -17,7 +17,6 @@ Partial Public Class JSONClass
         dtCdnur = SetColHeadings(dtCdnur, DtjsonStruc)
         dtCdnur = AddSequenceNoColomnDt(dtCdnur)
 
-        Dim GSTINlist As New List(Of String)
         Dim CdnurSectionData As String = ""
 
         ' An empty table yields an empty string, not an empty cdnur array.
@@ -32,8 +31,6 @@ Partial Public Class JSONClass
             Dim strdataCdnur As String = ""
             For index = 0 To listCDurDocno.Count - 1
 
-                Dim DtInv As New DataTable
-                Dim DtCDNURTable As DataTable = dtCdnur.Clone
 
                 ' Single quotes are doubled so a voucher number containing an apostrophe stays a
                 ' valid DataTable.Select literal.
@@ -138,7 +135,6 @@ Partial Public Class JSONClass
         dtCdnura = SetColHeadings(dtCdnura, DtjsonStruc)
         dtCdnura = AddSequenceNoColomnDt(dtCdnura)
 
-        Dim GSTINlist As New List(Of String)
         Dim CdnurSectionData As String = ""
 
         If dtCdnura.Rows.Count > 0 Then
@@ -152,8 +148,6 @@ Partial Public Class JSONClass
             strfinalCdnur = ""
             For index = 0 To listCDurDocno.Count - 1
 
-                Dim DtInv As New DataTable
-                Dim DtCDNURTable As DataTable = dtCdnura.Clone
 
                 Dim rowscdnurDocno As DataRow() = dtCdnura.Select("OriginalNoteRefundVoucherNumber ='" & VB.Replace(listCDurDocno(index), "'", "''") & "'")
                 strdataCdnur = ProcessDtCSVJSONCdnur(listCDurDocno(index), DtjsonStruc, rowscdnurDocno, 0, 0, "OriginalNoteRefundVoucherNumber", "CDURA")
@@ -338,7 +332,6 @@ Partial Public Class JSONClass
         dttxpd = SetColHeadings(dttxpd, DtjsonStruc)
         dttxpd = AddSequenceNoColomnDt(dttxpd)
 
-        Dim POSlist As New List(Of String)
         Dim Txpdsectiondata As String = ""
 
         If dttxpd.Rows.Count > 0 Then
@@ -358,8 +351,6 @@ Partial Public Class JSONClass
                     End
                 End If
 
-                Dim DtInv As New DataTable
-                Dim DtInvtable As DataTable = dttxpd.Clone
 
                 Dim rowsinvoicedocno As DataRow() = dttxpd.Select("PlaceOfSupply ='" & VB.Replace(listPOS(index), "'", "''") & "'")
 

@@ -148,7 +148,6 @@ Partial Public Class JSONClass
         dtDocs = SetColHeadings(dtDocs, DtJSONControlDocs)
         dtDocs = AddSequenceNoColomnDt(dtDocs)
 
-        Dim strList As New List(Of String)
         Dim Str As String = ""
         Dim strjsonfldName As String = ""
 
@@ -164,8 +163,6 @@ Partial Public Class JSONClass
 
             Dim Strfinal As String = ""
             For intctin As Integer = 0 To nod.Count - 1
-                Dim dtDocsFinal As New DataTable
-                dtDocsFinal = dtDocs.Clone()
                 ' Single quotes are doubled so the value stays a valid DataTable filter literal.
                 Dim DRarr As DataRow() = dtDocs.Select("NatureofDocument ='" & Replace(nod(intctin), "'", "''") & "'")
                 ' Strfinal is overwritten on each pass, but the processor returns the whole
@@ -212,7 +209,7 @@ Partial Public Class JSONClass
                         strfinalDocs = strfinalDocs & "{"
                         ' Each recursive call restarts at this control row for group row j and
                         ' writes directly into strfinalDocs, so its return value is not needed.
-                        Dim strnested As String = ProcessDtCSVJSONDocs(ctin, dtjsoncsv, drb2b, i, j, firstsortvalue)
+                        ProcessDtCSVJSONDocs(ctin, dtjsoncsv, drb2b, i, j, firstsortvalue)
                         strfinalDocs = strfinalDocs & "},"
                     Next
                     ' Replaces the comma after the last nested object with the closing of the
@@ -328,7 +325,6 @@ Partial Public Class JSONClass
         dtExemp = SetColHeadings(dtExemp, DtJSONControlExemp)
         dtExemp = AddSequenceNoColomnDt(dtExemp)
 
-        Dim strList As New List(Of String)
         Dim Str As String = ""
         Dim strjsonfldName As String = ""
 
@@ -340,8 +336,6 @@ Partial Public Class JSONClass
 
             Dim strfinal As String = ""
             For intRow As Integer = 0 To dtExemp.Rows.Count - 1
-                Dim dtExempFianl As New DataTable
-                dtExempFianl = dtExemp.Clone()
                 Dim DRarr As DataRow = dtExemp.Rows(intRow)
                 ' Each CSV row becomes its own object, and the processor's return already holds
                 ' every earlier row's output.

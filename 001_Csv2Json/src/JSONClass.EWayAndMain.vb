@@ -128,7 +128,6 @@ Partial Public Class JSONClass
         Dim DtEwayJson As DataTable : DtEwayJson = DtEWayBillJson.Select("CSVfilename='eway'").CopyToDataTable
         dtEway = SetColHeadingsEWAY(dtEway, DtEwayJson) 'Set collumn Headers as per json format
         dtEway = AddSequenceNoColomnDt(dtEway) 'New column is added to add sequence of row to get indirect invoices
-        Dim mlistIndexValuesRemvd As New List(Of String)
         Dim strfinalEWAY As String = ""
         If dtEway.Rows.Count > 0 Then
             ' This local name hides the shared field of the same name; the bill text is built in

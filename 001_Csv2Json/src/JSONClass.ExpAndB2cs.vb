@@ -30,12 +30,8 @@ Partial Public Class JSONClass
             strfinal = AddDoubleQuotesTostr("exp") & ":" & "["
             ' Distinct ExportType values become the outer groups.
             ctin = GetUniquevaluelist(dtB2B, "ExportType", "EXP")
-            Dim dtB2BcSV As DataTable
-            Dim dtB2BTemp As DataTable
             strtoberemoved = ""
             For i = 0 To ctin.Count - 1
-                dtB2BcSV = New DataTable
-                dtB2BTemp = dtB2B.Clone
                 Dim dr() As DataRow = dtB2B.Select("ExportType ='" & ctin(i) & "'")
                 ' Only the last return is kept, because each call returns the whole shared
                 ' accumulator, earlier groups included.
@@ -166,13 +162,9 @@ Partial Public Class JSONClass
         If dtexpa.Rows.Count > 0 Then
             strfinal = AddDoubleQuotesTostr("expa") & ":" & "["
             ctin = GetUniquevaluelist(dtexpa, "ExportType", "EXPA")
-            Dim dtB2BcSV As DataTable
-            Dim dtB2BTemp As DataTable
             strtoberemoved = ""
             strfinalExp = ""
             For i = 0 To ctin.Count - 1
-                dtB2BcSV = New DataTable
-                dtB2BTemp = dtexpa.Clone
                 Dim dr() As DataRow = dtexpa.Select("ExportType ='" & ctin(i) & "'")
                 strtoberemoved = ProcessDtCSVJSONExp(ctin(i), DtJsonExp, dr, 0, 0, "ExportType", "OriginalInvoiceNumber", "EXPA")
             Next
@@ -386,18 +378,13 @@ Partial Public Class JSONClass
         dtB2cs = SetColHeadings(dtB2cs, DtComerce)
         dtB2cs = AddSequenceNoColomnDt(dtB2cs)
 
-        Dim ctin As New List(Of String)
         Dim strfinal As String = "", strtoberemoved As String
         If dtB2cs.Rows.Count > 0 Then
             strfinal = AddDoubleQuotesTostr("b2cs") & ":" & "["
-            Dim dtB2cscSV As DataTable
-            Dim dtB2cTemp As DataTable
             strtoberemoved = ""
 
 
             For i = 0 To dtB2cs.Rows.Count - 1
-                dtB2cscSV = New DataTable
-                dtB2cTemp = dtB2cs.Clone
                 Dim dr As DataRow = dtB2cs.Rows(i)
                 ' Each call returns the whole accumulator, so the last value holds every row's
                 ' object.

@@ -19,7 +19,6 @@ Partial Public Class JSONClass
     ''' </summary>
     Function getJsonValuePairtxpda(ByVal Csvcolname As String, ByVal DtjsonStruc As DataTable, ByVal DtCSV As DataRow, ByVal GSTIN As String) As String
         Dim datatype As String
-        Dim jsonfieldname As String
         Dim dtrowsModi() As DataRow
         Dim res As String = ""
         dtrowsModi = DtjsonStruc.Select("csvcolname ='" & Csvcolname & "'")
@@ -28,7 +27,6 @@ Partial Public Class JSONClass
             mtd = dtrowsModi(0)("method")
             If mtd = "A" Then
                 datatype = ConvertToString(DtCSV(Csvcolname)).Trim
-                Dim test As String = ""
 
                 ' An empty value in a String-typed "A" field stops the run, and the message
                 ' depends on whether the row's place of supply is null.
@@ -75,7 +73,6 @@ Partial Public Class JSONClass
                         If DtCSV("ApplicablePercentofTaxRate") = "65" Or DtCSV("ApplicablePercentofTaxRate") = "0" Or DtCSV("ApplicablePercentofTaxRate").trim = "" Then
                             'do nothing
 
-                            Dim per As String = ""
                             If DtCSV("ApplicablePercentofTaxRate") = "65" Then
                                 Dim dec1 As Decimal = Nothing
 
@@ -237,7 +234,6 @@ Partial Public Class JSONClass
             Dim final As String = ""
             For i As Integer = 0 To sortarray.Count - 1
 
-                Dim dtmodif As New DataTable
                 Dim firstsortarrayfilter() As DataRow = dttxpda.Select("OriginalMonth='" & sortarray(i) & "'")
 
                 ' Places of supply are taken only from rows of the current month, so each
@@ -251,9 +247,6 @@ Partial Public Class JSONClass
                         MsgBox("In Csv AADJA file, Original Place Of Supply :""" & sortarray1(j) & """ is invalid.Please check file again.")
                         End
                     End If
-                    Dim headerDt As New DataTable
-                    headerDt = dttxpda.Clone
-                    Dim childDt As New DataTable
 
                     Dim dtrowsChild() As DataRow = firstsortarrayfilter.CopyToDataTable.Select("OriginalPlaceOfSupply ='" & sortarray1(j) & "'")
                     ' Each call returns the whole buffer, so overwriting final still leaves it
