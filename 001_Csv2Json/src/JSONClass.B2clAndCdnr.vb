@@ -72,7 +72,7 @@ Partial Public Class JSONClass
         For j As Integer = startIndex To dtjsoncsv.Rows.Count - 1
 
             If LCase(dtjsoncsv.Rows(j)("csvcolname")) <> "levelfield" Then
-                Dim strValePair As String = CStr(dtjsoncsv.Rows(j)("CSVcolName"))
+                Dim strValePair As String = dtjsoncsv.Rows(j)("CSVcolName")
                 Dim strpair As String = ""
 
                 Dim dtB2Bcsv2 As New DataTable
@@ -290,16 +290,16 @@ Partial Public Class JSONClass
 
                     Select Case LCase(structarry(0)("datatype1").ToString.Trim)
                         Case "string"
-                            strjsonvaluepair = AddDoubleQuotesTostr(CStr(structarry(0)("jsonfieldname"))) & ":" & AddDoubleQuotesTostr(strCsvvalue) & ","
+                            strjsonvaluepair = AddDoubleQuotesTostr(structarry(0)("jsonfieldname")) & ":" & AddDoubleQuotesTostr(strCsvvalue) & ","
 
                         Case "int"
                             If Not String.IsNullOrEmpty(strCsvvalue) Then
-                                strjsonvaluepair = AddDoubleQuotesTostr(CStr(structarry(0)("jsonfieldname"))) & ":" & strCsvvalue & ","
+                                strjsonvaluepair = AddDoubleQuotesTostr(structarry(0)("jsonfieldname")) & ":" & strCsvvalue & ","
 
                             Else
                                 ' An empty integer column is written as 0 instead of an empty
                                 ' value.
-                                strjsonvaluepair = AddDoubleQuotesTostr(CStr(structarry(0)("jsonfieldname"))) & ":" & 0 & ","
+                                strjsonvaluepair = AddDoubleQuotesTostr(structarry(0)("jsonfieldname")) & ":" & 0 & ","
                             End If
 
                     End Select
@@ -317,7 +317,7 @@ Partial Public Class JSONClass
 
                                 Dim decCDNRTaxableValue65 As New Decimal
                                 decCDNRTaxableValue65 = 0.65D
-                                strjsonvaluepair = AddDoubleQuotesTostr(CStr(structarry(0)("jsonfieldname"))) & ":" & CStr(decCDNRTaxableValue65) & ","
+                                strjsonvaluepair = AddDoubleQuotesTostr(structarry(0)("jsonfieldname")) & ":" & decCDNRTaxableValue65 & ","
 
                             End If
                         Else
@@ -354,7 +354,7 @@ Partial Public Class JSONClass
 
                                 decinterg = CInt(CStr(Convert.ToInt32(dtRate)) & "01")
                         End Select
-                        strjsonvaluepair = AddDoubleQuotesTostr(CStr(structarry(0)("jsonfieldname"))) & ":" & decinterg & ","
+                        strjsonvaluepair = AddDoubleQuotesTostr(structarry(0)("jsonfieldname")) & ":" & decinterg & ","
 
                     Else
                         ' Intra-state versus inter-state is decided by comparing StartLetter of
@@ -404,9 +404,9 @@ Partial Public Class JSONClass
                                 Case "camt"
                                     ' The camt row also emits "iamt":0, so an intra-state item
                                     ' still carries all three tax keys.
-                                    strjsonvaluepair = AddDoubleQuotesTostr("iamt") & ":" & 0 & "," & AddDoubleQuotesTostr(CStr(structarry(0)("jsonfieldname"))) & ":" & CStr(decCDNRsgst) & ","
+                                    strjsonvaluepair = AddDoubleQuotesTostr("iamt") & ":" & 0 & "," & AddDoubleQuotesTostr(structarry(0)("jsonfieldname")) & ":" & decCDNRsgst & ","
                                 Case "samt"
-                                    strjsonvaluepair = AddDoubleQuotesTostr(CStr(structarry(0)("jsonfieldname"))) & ":" & CStr(decCDNRsgst) & ","
+                                    strjsonvaluepair = AddDoubleQuotesTostr(structarry(0)("jsonfieldname")) & ":" & decCDNRsgst & ","
                             End Select
                         Else
                             Dim decCDNRiamt As New Decimal
@@ -426,7 +426,7 @@ Partial Public Class JSONClass
                             ' Only the iamt row writes output on this path; it adds camt and samt
                             ' as 0, and the camt and samt rows return an empty string.
                             If structarry(0)("jsonfieldname") = "iamt" Then
-                                strjsonvaluepair = AddDoubleQuotesTostr(CStr(structarry(0)("jsonfieldname"))) & ":" & CStr(decCDNRiamt) & "," & AddDoubleQuotesTostr("camt") & ":" & 0 & "," & AddDoubleQuotesTostr("samt") & ":" & 0 & ","
+                                strjsonvaluepair = AddDoubleQuotesTostr(structarry(0)("jsonfieldname")) & ":" & decCDNRiamt & "," & AddDoubleQuotesTostr("camt") & ":" & 0 & "," & AddDoubleQuotesTostr("samt") & ":" & 0 & ","
                             End If
 
                         End If

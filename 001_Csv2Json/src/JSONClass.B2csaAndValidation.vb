@@ -72,7 +72,7 @@ Partial Public Class JSONClass
                                     Dim ApplicablePercentofTaxRate As Decimal
                                     ApplicablePercentofTaxRate = New Decimal
                                     ApplicablePercentofTaxRate = 65 / 100
-                                    strjsonValuePair = AddDoubleQuotesTostr(dr1(0)("jsonfieldname")) & ":" & CStr(ApplicablePercentofTaxRate) & ","
+                                    strjsonValuePair = AddDoubleQuotesTostr(dr1(0)("jsonfieldname")) & ":" & ApplicablePercentofTaxRate & ","
                                 End If
                             Else
                                 If IsDBNull(DtCSV("PlaceOfSupply")) Then
@@ -168,9 +168,9 @@ Partial Public Class JSONClass
                             ' tax.
                             Select Case dr1(0)("jsonfieldname")
                                 Case "camt"
-                                    strjsonValuePair = AddDoubleQuotesTostr(dr1(0)("jsonfieldname")) & ":" & CStr(camt) & ","
+                                    strjsonValuePair = AddDoubleQuotesTostr(dr1(0)("jsonfieldname")) & ":" & camt & ","
                                 Case "samt"
-                                    strjsonValuePair = AddDoubleQuotesTostr(dr1(0)("jsonfieldname")) & ":" & CStr(camt) & ","
+                                    strjsonValuePair = AddDoubleQuotesTostr(dr1(0)("jsonfieldname")) & ":" & camt & ","
                             End Select
                         Else
                             ' For an inter-state supply, the full rate becomes integrated tax. For
@@ -192,7 +192,7 @@ Partial Public Class JSONClass
                             End If
                             Select Case dr1(0)("jsonfieldname")
                                 Case "iamt"
-                                    strjsonValuePair = AddDoubleQuotesTostr(dr1(0)("jsonfieldname")) & ":" & CStr(iamt) & ","
+                                    strjsonValuePair = AddDoubleQuotesTostr(dr1(0)("jsonfieldname")) & ":" & iamt & ","
 
                             End Select
                         End If

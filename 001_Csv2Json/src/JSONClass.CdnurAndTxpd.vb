@@ -220,7 +220,7 @@ Partial Public Class JSONClass
                                     Dim ApplicableRate As Decimal
                                     ApplicableRate = New Decimal
                                     ApplicableRate = 65 / 100
-                                    strJsonValuePair = AddDoubleQuotesTostr(DrStrucRow(0)("jsonfieldname")) & ":" & CStr(ApplicableRate) & ","
+                                    strJsonValuePair = AddDoubleQuotesTostr(DrStrucRow(0)("jsonfieldname")) & ":" & ApplicableRate & ","
                                 End If
 
                             Else

@@ -388,7 +388,7 @@ Partial Public Class JSONClass
                 Case LCase("String")
                     currVal = ""
                 Case LCase("Integer")
-                    currVal = CInt(-1)
+                    currVal = -1
                 Case LCase("Date")
                     currVal = New Date(1900, 1, 1)
                 Case LCase("Boolean")
