@@ -202,16 +202,16 @@ Partial Public Class JSONClass
     ''' </summary>
     Public Function ProcessDtCSVJSONAt(ctin As String, dtjsoncsv As DataTable, dtB2Bcsv As DataRow(), startIndex As Integer, dtB2Bcsv1 As Integer, firstsortvalue As String, GSTIN As String) As String
         Dim strresult As String
-        Dim skip As Integer = -1
+        Dim LevelIndex As Integer = -1
         For i As Integer = startIndex To dtjsoncsv.Rows.Count - 1
             If (Not LCase(dtjsoncsv.Rows(i)("csvcolname")) = "levelfield") Then
-                Dim jsonName As String = dtjsoncsv.Rows(i)("CSVcolName")
+                Dim csvColName As String = dtjsoncsv.Rows(i)("CSVcolName")
                 Dim jsonValue As String = ""
                 Dim dtnew As New DataTable
                 dtnew = dtB2Bcsv.CopyToDataTable()
-                ' In the recursive call skip stays -1, so this branch runs only in the outer call,
-                ' and the inner call, starting past 0, adds no leading brace.
-                If i = skip Then
+                ' In the recursive call LevelIndex stays -1, so this branch runs only in the outer
+                ' call, and the inner call, starting past 0, adds no leading brace.
+                If i = LevelIndex Then
                     Dim DtB2Browfirstsort = dtnew.Select(firstsortvalue & "=" & "'" & ctin & "'")
                     For k As Integer = 0 To (DtB2Browfirstsort.Length - 1)
                         Me.strfinalAt = Me.strfinalAt & "{"
@@ -228,12 +228,12 @@ Partial Public Class JSONClass
                 ElseIf i = dtjsoncsv.Rows.Count - 1 Then
                     ' The last control field closes an object, so its trailing comma is removed;
                     ' this relies on that field always yielding a non-empty fragment.
-                    jsonValue = getJsonValuePairAt(jsonName, dtjsoncsv, dtB2Bcsv(dtB2Bcsv1), GSTIN)
+                    jsonValue = getJsonValuePairAt(csvColName, dtjsoncsv, dtB2Bcsv(dtB2Bcsv1), GSTIN)
                     jsonValue = jsonValue.Remove((jsonValue.Length - 1))
                 ElseIf (i = 0) Then
-                    jsonValue = "{" & getJsonValuePairAt(jsonName, dtjsoncsv, dtB2Bcsv(dtB2Bcsv1), GSTIN)
+                    jsonValue = "{" & getJsonValuePairAt(csvColName, dtjsoncsv, dtB2Bcsv(dtB2Bcsv1), GSTIN)
                 Else
-                    jsonValue = (getJsonValuePairAt(jsonName, dtjsoncsv, dtB2Bcsv(dtB2Bcsv1), GSTIN))
+                    jsonValue = (getJsonValuePairAt(csvColName, dtjsoncsv, dtB2Bcsv(dtB2Bcsv1), GSTIN))
                 End If
 
                 Me.strfinalAt = Me.strfinalAt & jsonValue
@@ -242,7 +242,7 @@ Partial Public Class JSONClass
                 jsonlevelfield = dtjsoncsv.Rows(i)("jsonfieldname")
                 jsonlevelfield = AddDoubleQuotesTostr(jsonlevelfield) & ":["
                 ' Marks the following control row as the start of the per-row items.
-                skip = i + 1
+                LevelIndex = i + 1
                 Me.strfinalAt = Me.strfinalAt & jsonlevelfield
             End If
         Next
